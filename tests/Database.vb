@@ -32,6 +32,11 @@ Public Class Database
         Return dt
     End Function
 
+    ''' <summary>One column of the rows, in their order.</summary>
+    Public Shared Function Col(ByVal dt As DataTable, ByVal name As String) As String()
+        Return dt.AsEnumerable().Select(Function(r) r(name).ToString()).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Exec("DROP DATABASE " & Name)
         Cnn.Dispose()
