@@ -318,21 +318,21 @@ Partial Public Class CostClass
         End If
         Dim ParamSpec As String = ""
         If ProductID > 0 And IsNumeric(ProductID) Then
-            ParamSpec = ParamSpec & " AND a.ProductID=" & ProductID.ToString
+            ParamSpec = ParamSpec & " AND p.ProductID=" & ProductID.ToString
         End If
 
         '' by textbox
         If Trim(Keywords) <> "" Then
             ' EscapeString handles quotes, but % and _ typed in Keywords still act as LIKE
             ' wildcards.
-            ParamSpec = ParamSpec & " AND (a.ProductCode LIKE '%" & MySqlHelper.EscapeString(Keywords) & "%'" & " OR a.ProductName LIKE '%" & MySqlHelper.EscapeString(Keywords) & "%')"
+            ParamSpec = ParamSpec & " AND (p.ProductCode LIKE '%" & MySqlHelper.EscapeString(Keywords) & "%'" & " OR p.ProductName LIKE '%" & MySqlHelper.EscapeString(Keywords) & "%')"
         End If
 
         If ProductGroupID > 0 Then
-            ParamSpec = ParamSpec & " AND mg.ProductGroupID=" & ProductGroupID.ToString
+            ParamSpec = ParamSpec & " AND pd.ProductGroupID=" & ProductGroupID.ToString
         End If
         If ProductDeptID > 0 Then
-            ParamSpec = ParamSpec & " AND md.ProductDeptID=" & ProductDeptID.ToString
+            ParamSpec = ParamSpec & " AND pd.ProductDeptID=" & ProductDeptID.ToString
         End If
 
         ''create Dummy table
@@ -345,13 +345,13 @@ Partial Public Class CostClass
         Dim SQL As String
         SQL = "select count(*), p.ProductCode, p.ProductName from Products p, ProductDept pd, " & _
             "ProductGroup pg where p.ProductDeptID=pd.ProductDeptID AND pd.ProductGroupID=pg.ProductGroupID AND " & _
-            "p.Deleted=0 AND pd.Deleted=0 AND pg.Deleted=0 group by p.ProductCode,p.ProductName order by p.ProductCode"
+            "p.Deleted=0 AND pd.Deleted=0 AND pg.Deleted=0" & ParamSpec & " group by p.ProductCode,p.ProductName order by p.ProductCode"
         objDB.sqlExecute("insert into DummyProductCost (TotalNum,ProductCode,ProductName) " & SQL, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductCostTemp", objCnn)
         objDB.sqlExecute("create table DummyProductCostTemp (ProductCode varchar(100), ProductName varchar(100), ProductCost decimal(18,4))", objCnn)
 
-        SQL = "select * from DummyProductCost a left outer join Productcosttable b ON a.ProductCode=b.ProductCode where 0=0 " & ParamSpec & " order by a.ProductCode"
+        SQL = "select * from DummyProductCost a left outer join Productcosttable b ON a.ProductCode=b.ProductCode where 0=0 order by a.ProductCode"
         Dim ProductCostDT As DataTable
         ProductCostDT = objDB.List(SQL, objCnn)
         Dim i As Integer
