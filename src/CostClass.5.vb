@@ -24,7 +24,7 @@ Partial Public Class CostClass
 
         If IsUseProductCostTable = -1 Then
             'User ProductCostTable
-            tmpSql = "select ProductID,ProductCost from Products a, ProductCostTable b where a.ProductCode=b.ProductCode"
+            tmpSql = "select a.ProductID,ProductCost from Products a, ProductCostTable b where a.ProductCode=b.ProductCode"
 
             objDB.sqlExecute("DROP TABLE IF EXISTS " & ReturnCostTable, objCnn)
             objDB.sqlExecute("create table if not exists " & ReturnCostTable & " (ProductID int, TotalProductCost decimal(18,4), KEY KEYIndex(ProductID))", objCnn)
