@@ -61,7 +61,7 @@ Partial Public Class CostClass
         Dim TotalSalesValue, TotalRetailValue As Double
         TotalSalesValue = 0
         TotalRetailValue = 0
-        Dim AmountSum As Integer = 0
+        Dim AmountSum As Double = 0
         For i = 0 To dtTable.Rows.Count - 1
             AmountSum += dtTable.Rows(i).Item("Amount")
 
@@ -294,7 +294,7 @@ Partial Public Class CostClass
 
                 If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then
                     If dtTable.Rows(i).Item("SalePrice") <> 0 Then
-                        If dtTable.Rows(i).Item("ProductSetType") = 6 Or dtTable.Rows(i).Item("ProductSetType") = 7 Then
+                        If (dtTable.Rows(i).Item("ProductSetType") = 6 Or dtTable.Rows(i).Item("ProductSetType") = 7) And Not (CostingType = -1) Then
                             outputString &= "<td align=""right"" class=""" & HeaderClass & """>" & Format(dtTable.Rows(i).Item("CostPerUnit") * 100 / dtTable.Rows(i).Item("SalePrice"), "##,##0.00") & "%</td>"
                         Else
                             outputString &= "<td align=""right"" class=""" & HeaderClass & """>" & Format(dtTable.Rows(i).Item("CostPerUnit") * dtTable.Rows(i).Item("Amount") * 100 / dtTable.Rows(i).Item("SalePrice"), "##,##0.00") & "%</td>"

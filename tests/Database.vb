@@ -85,6 +85,12 @@ Public Class Database
              "INSERT INTO ProductCostTable (ProductCostGroupID, ProductID, ProductCost) VALUES (1, 1, 15), (1, 2, 25), (1, 3, 4), (1, 6, 100), (2, 1, 99), (3, 1, 77)")
     End Sub
 
+    ''' <summary>The text of each cell of the first report row that holds the label.</summary>
+    Public Shared Function Cells(ByVal html As String, ByVal label As String) As String()
+        Dim row As String = html.Split("<tr").First(Function(r) r.Contains(label))
+        Return Text.RegularExpressions.Regex.Matches(row, "<td[^>]*>(.*?)</td>").Select(Function(m) Text.RegularExpressions.Regex.Replace(m.Groups(1).Value, "<[^>]+>", "")).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Exec("DROP DATABASE " & Name)
         Cnn.Dispose()

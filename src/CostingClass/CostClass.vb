@@ -68,7 +68,7 @@ Namespace Global.CostingClass
                 Dim DiffSum As Double = 0
                 Dim PReturn As String
                 Dim DiscountValue As Double
-                Dim TotalSale As Integer
+                Dim TotalSale As Double
                 Dim TotalQty As Double = 0
 
                 detailDt = LPropertyInfo.PropertyInfo(1, objCnn)
@@ -367,7 +367,7 @@ Namespace Global.CostingClass
                         ' shows "-". For example, 10.00 cost on 40.00 sale gives 25.00%.
                         If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then
                             If dtTable.Rows(i).Item("SalePrice") <> 0 Then
-                                If (dtTable.Rows(i).Item("ProductSetType") = 6 Or dtTable.Rows(i).Item("ProductSetType") = 7) Then
+                                If (dtTable.Rows(i).Item("ProductSetType") = 6 Or dtTable.Rows(i).Item("ProductSetType") = 7) And CostCalculationPrintType_dec <> -1 Then
                                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("CostPerUnit") * 100 / dtTable.Rows(i).Item("SalePrice")), "##,##0.00") & "%</td>"
                                 Else
                                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((dtTable.Rows(i).Item("CostPerUnit") * dtTable.Rows(i).Item("Amount")) * 100 / dtTable.Rows(i).Item("SalePrice")), "##,##0.00") & "%</td>"
