@@ -83,7 +83,7 @@ Partial Public Class CostClass
         CntProduct = 1
 
         Dim TotalPriceBeforeVATAll As Double = 0
-        Dim UnitsProduct As Integer = 0
+        Dim UnitsProduct As Double = 0
         Dim TotalAmountAll As Double = 0
         Dim TotalAmountBeforeDeptAll As Double = 0
         Dim PackagePrice As Double = 0
