@@ -117,7 +117,7 @@ Partial Public Class CostClass
         tempGrayBGColor = "smallText"
         iRunningNum = 1
 
-        Dim summaryCount As Integer
+        Dim summaryCount As Double
         Dim summaryAmount As Double = 0
         Dim summaryRetailPrice As Double = 0
         summaryCount = 0
