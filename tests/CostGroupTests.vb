@@ -1,10 +1,5 @@
 Public Class CostGroupTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
-    End Sub
+    Inherits DatabaseTest
 
     <Fact>
     Public Sub MaterialCostGroupsAreAddedRenamedAndListed()

@@ -101,3 +101,13 @@ End Class
 Public Class PageRequest
     Public ReadOnly Property Form As New Collections.Specialized.NameValueCollection
 End Class
+
+''' <summary>A test class with a fresh database for each of its tests.</summary>
+Public MustInherit Class DatabaseTest
+    Implements IDisposable
+    Protected ReadOnly Db As New Database
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Db.Dispose()
+    End Sub
+End Class

@@ -1,6 +1,5 @@
 Public Class MaterialCostTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
 
     Public Sub New()
         Db.Exec("INSERT INTO MaterialGroup (MaterialGroupID, MaterialGroupCode, MaterialGroupName) VALUES (1, 'MG1', 'Dry'), (2, 'MG2', 'Fresh')",
@@ -10,10 +9,6 @@ Public Class MaterialCostTests
                 "INSERT INTO UnitSmall (UnitSmallID, UnitSmallName) VALUES (1, 'g'), (2, 'piece')",
                 "INSERT INTO UnitLarge (UnitLargeID, UnitLargeName) VALUES (1, 'Sack'), (2, 'Box')",
                 "INSERT INTO UnitRatio (UnitLargeID, UnitSmallID, UnitSmallRatio) VALUES (1, 1, 5000), (2, 2, 100)")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Function Prices(ByVal dt As DataTable) As String()

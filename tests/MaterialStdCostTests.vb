@@ -1,14 +1,9 @@
 Public Class MaterialStdCostTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
 
     Public Sub New()
         Db.Exec("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, IsShop, IsInv, CalculateCostType) VALUES (2, 'North', 1, 1, 2)",
                 "INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, UnitSmallID) VALUES (1, 'M01', 'Rice', 1), (2, 'M02', 'Chili', 2), (3, 'M03', 'Salt', 1)")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Function Result(ByVal table As String, ByVal columns As String) As String()

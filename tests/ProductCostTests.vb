@@ -1,13 +1,8 @@
 Public Class ProductCostTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
 
     Public Sub New()
         Db.Catalogue()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Function Costs(ByVal dt As DataTable) As String()

@@ -1,14 +1,9 @@
 Public Class ProductLevelTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
 
     Public Sub New()
         Db.Exec("INSERT INTO ProductLevel (ProductLevelID, ProductLevelName, ProductLevelOrder, IsShop, IsInv, Deleted) VALUES " &
                 "(1, 'Head office', 0, 1, 1, 0), (2, 'North', 2, 1, 0, 0), (3, 'South', 1, 1, 0, 0), (4, 'Closed', 3, 1, 1, 1), (5, 'Store', 4, 0, 1, 0)")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     <Fact>

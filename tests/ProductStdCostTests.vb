@@ -1,14 +1,9 @@
 Public Class ProductStdCostTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
     Private Const Start As String = "{ d '2026-12-01' }", Finish As String = "{ d '2027-01-01' }"
 
     Public Sub New()
         Db.Sales()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Function Costs(ByVal table As String) As String()

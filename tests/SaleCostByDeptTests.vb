@@ -1,15 +1,10 @@
 Public Class SaleCostByDeptTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
     Private Total As Double
     Private Credit As DataTable
 
     Public Sub New()
         Db.Sales()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Function Report(Optional ByVal transactionID As Integer = 0) As String

@@ -1,14 +1,9 @@
 Public Class SaleCostByProductDeptTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
     Private Total As Double
 
     Public Sub New()
         Db.Sales()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Function Report(Optional ByVal transactionID As Integer = 0) As String

@@ -1,13 +1,8 @@
 Public Class SaleCostByProductTests
-    Implements IDisposable
-    Private ReadOnly Db As New Database
+    Inherits DatabaseTest
 
     Public Sub New()
         Db.Sales()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Db.Dispose()
     End Sub
 
     Private Total As Double
