@@ -94,7 +94,7 @@ Partial Public Class CostClass
         ' For example, quantities of 10 and 30 make UnitsProduct 40, so the first row shows
         ' 25.00%.
         For I = 0 To dtTable.Rows.Count - 1
-            If Not IsDBNull(dtTable.Rows(I)("SalePriceBeforeVAT")) And Not IsDBNull(dtTable.Rows(I)("ProductVAT")) And Not IsDBNull(dtTable.Rows(I)("ServiceChargeVAT")) Then TotalPriceBeforeVATAll += dtTable.Rows(I)("TotalPriceBeforeVAT")
+            If Not IsDBNull(dtTable.Rows(I)("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(I)("ProductExcludeVAT")) And Not IsDBNull(dtTable.Rows(I)("ServiceChargeVAT")) Then TotalPriceBeforeVATAll += dtTable.Rows(I)("TotalPriceBeforeVAT") + dtTable.Rows(I)("ProductExcludeVAT")
             If Not IsDBNull(dtTable.Rows(I)("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(I)("ProductExcludeVAT")) Then TotalAmountAll += dtTable.Rows(I)("TotalRetailPrice") + dtTable.Rows(I)("ProductExcludeVAT")
             UnitsProduct += dtTable.Rows(I)("Amount")
             PackagePrice = PackagePrice + dtTable.Rows(I)("AvgPackageCost") - dtTable.Rows(I)("PackageSalePrice")

@@ -16,12 +16,12 @@ Public Class MaterialStdCostTests
                 "INSERT INTO MaterialCostTable (MaterialCostGroupID, MaterialID, MaterialPrice, UnitSmallRatio) VALUES (1, 1, 900, 5000), (2, 1, 1000, 5000), (2, 2, 50, 100), (3, 1, 2000, 4000)")
         Db.Cost.MaterialStdCost("StdFifo", 12, 2026, 2, Db.Cnn)
         ' Group 3 starts first, so it covers both days; with no links every group counts.
-        Assert.Equal({"1 2000.0000 4000.0000 2000.0000 4000.0000", "2 0.0000 1.0000 0.0000 1.0000", "3 0.0000 1.0000 0.0000 1.0000"},
-                     Result("StdFifo", "MaterialID, TotalPrice, TotalAmount, BeginningPricePerUnit, BeginningAmount"))
+        Assert.Equal({"1 2000.0000 4000.0000 2000.0000 4000.0000 0.5000", "2 0.0000 1.0000 0.0000 1.0000 0.0000", "3 0.0000 1.0000 0.0000 1.0000 0.0000"},
+                     Result("StdFifo", "MaterialID, TotalPrice, TotalAmount, BeginningPricePerUnit, BeginningAmount, PricePerUnit"))
         Db.Exec("INSERT INTO MaterialCostGroupLinkInventory (MaterialCostGroupID, InventoryID) VALUES (1, 2), (2, 2), (3, 9)")
         Db.Cost.MaterialStdCost("StdFifo", 12, 2026, 2, Db.Cnn)
-        Assert.Equal({"1 1000.0000 5000.0000 900.0000 5000.0000", "2 50.0000 100.0000 0.0000 1.0000", "3 0.0000 1.0000 0.0000 1.0000"},
-                     Result("StdFifo", "MaterialID, TotalPrice, TotalAmount, BeginningPricePerUnit, BeginningAmount"))
+        Assert.Equal({"1 1000.0000 5000.0000 900.0000 5000.0000 0.2000", "2 50.0000 100.0000 0.0000 1.0000 0.5000", "3 0.0000 1.0000 0.0000 1.0000 0.0000"},
+                     Result("StdFifo", "MaterialID, TotalPrice, TotalAmount, BeginningPricePerUnit, BeginningAmount, PricePerUnit"))
         Db.Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2, 4, 1, -1)")
         Db.Cost.MaterialStdCost("StdFifo", 12, 2026, 2, Db.Cnn)
         Assert.Empty(Result("StdFifo", "MaterialID"))

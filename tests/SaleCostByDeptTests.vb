@@ -32,11 +32,15 @@ Public Class SaleCostByDeptTests
                 "INSERT INTO DocumentType (DocumentTypeID, ShopID, LangID, MovementInStock, CalculateStandardProfitLoss) VALUES (2, 2, 1, 1, 1)",
                 "INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentStatus, DocumentDate, ProductLevelID) VALUES (1, 2, 2, 2, '2026-12-02', 2)",
                 "INSERT INTO DocDetail (DocumentID, ShopID, ProductID, ProductNetPrice, UnitSmallAmount) VALUES (1, 2, 1, 1000, 5000), (1, 2, 2, 50, 100)")
-        Dim html As String = Report()
-        ' Tom yum 21 x 2; pad thai 30 x 1.5 (the set has no components of its own); lager 5 x 1.5.
-        Assert.Equal({"42.00", "138.00", "76.67%"}, Database.Cells(html, "Soup").Skip(9))
-        Assert.Equal({"45.00", "605.00", "93.08%"}, Database.Cells(html, "Noodle").Skip(9))
-        Assert.Equal({"94.50", "825.50", "89.73%"}, Database.Cells(html, "Grand Total").Skip(8))
+        ' The documents give the same prices per unit as the month's cost group, which FIFO (no mode row) takes.
+        For Each fifo In {False, True}
+            If fifo Then Db.Exec("DELETE FROM ProgramPropertyValue WHERE PropertyID=4")
+            Dim html As String = Report()
+            ' Tom yum 21 x 2; pad thai 30 x 1.5 (the set has no components of its own); lager 5 x 1.5.
+            Assert.Equal({"42.00", "138.00", "76.67%"}, Database.Cells(html, "Soup").Skip(9))
+            Assert.Equal({"45.00", "605.00", "93.08%"}, Database.Cells(html, "Noodle").Skip(9))
+            Assert.Equal({"94.50", "825.50", "89.73%"}, Database.Cells(html, "Grand Total").Skip(8))
+        Next
     End Sub
 
     <Fact>
@@ -49,5 +53,14 @@ Public Class SaleCostByDeptTests
         Assert.DoesNotContain("Noodle", html)
         Assert.Equal({"Grand Total", "3.5", "100.00%", "290.00", "100.00%", "20.00", "270.00", "100.00%", "36.00", "234.00", "86.67%"}, Database.Cells(html, "Grand Total"))
         Assert.Equal({"1 Cash 150.0000 10.5000", "3 Card 70.0000 0.0000"}, Credit.AsEnumerable().Select(Function(r) String.Join(" ", r("PayTypeID"), r("PayTypeName"), r("TotalPay"), r("TotalVAT"))))
+    End Sub
+
+    <Fact>
+    Public Sub VatAddedOnTopCountsInTheNetShare()
+        Db.UnitCosts()
+        Db.Exec("INSERT INTO OrderTransaction (TransactionID, ComputerID, CloseComputerID, ShopID, SaleDate, TransactionStatusID, ReceiptID, ReceiptMonth, ReceiptYear, DocType, TransactionExcludeVAT) VALUES (7, 1, 1, 2, '2026-12-12 12:00', 2, 7, 12, 2026, 8, 21)",
+                "INSERT INTO OrderDetail (TransactionID, ComputerID, OrderDetailID, ProductID, ProductSetType, Amount, VATType) VALUES (7, 1, 1, 1, 0, 3, 2)",
+                "INSERT INTO OrderDiscountDetail (TransactionID, ComputerID, OrderDetailID, TotalRetailPrice, TotalPrice, SalePrice) VALUES (7, 1, 1, 300, 300, 300)")
+        Assert.Equal({"321.00", "100.00%"}, Database.Cells(Report(7), "Grand Total").Skip(6).Take(2))
     End Sub
 End Class
