@@ -25,6 +25,16 @@ Public Class SaleCostByProductDeptTests
     End Sub
 
     <Fact>
+    Public Sub UnitCostReportCountsTheRetailOfADiscountedLinkedItem()
+        Db.UnitCosts()
+        Db.Exec("INSERT INTO OrderDetail (TransactionID, ComputerID, OrderDetailID, ProductID, ProductSetType, Amount) VALUES (1, 1, 3, 1, -1, 1)",
+                "INSERT INTO OrderDiscountDetail (TransactionID, ComputerID, OrderDetailID, TotalRetailPrice, TotalPrice, SalePrice, MemberDiscount) VALUES (1, 1, 3, 30, 30, 25, 5)",
+                "INSERT INTO OrderProductLinkDetail (TransactionID, ComputerID, OrderDetailID, OrderLinkID, ProductID) VALUES (1, 1, 3, 2, 1)")
+        ' Lager 90 and the linked item's retail 30, less its member discount 5.
+        Assert.Equal({"120.00", "5.00", "115.00"}, Database.Cells(Report(), "Beer").Where(Function(c, i) i = 6 Or i = 8 Or i = 9))
+    End Sub
+
+    <Fact>
     Public Sub ComponentReportCostsTheSetByWhatWasSoldInIt()
         Db.Components()
         Dim html As String = Report()
