@@ -35,7 +35,7 @@ CREATE TABLE Materials (MaterialID int PRIMARY KEY, MaterialCode varchar(50), Ma
 CREATE TABLE UnitLarge (UnitLargeID int PRIMARY KEY, UnitLargeName varchar(100));
 CREATE TABLE UnitSmall (UnitSmallID int PRIMARY KEY, UnitSmallName varchar(100));
 CREATE TABLE UnitRatio (UnitLargeID int, UnitSmallID int, UnitSmallRatio decimal(18,4));
-CREATE TABLE MaterialCostGroup (MaterialCostGroupID int PRIMARY KEY, CostGroupName varchar(100), StartDate datetime, EndDate datetime,
+CREATE TABLE MaterialCostGroup (MaterialCostGroupID int PRIMARY KEY, CostGroupName varchar(100) NOT NULL DEFAULT '', StartDate datetime, EndDate datetime,
   InsertStaffID int, UpdateStaffID int, InsertDate datetime, UpdateDate datetime);
 CREATE TABLE MaterialCostGroupLinkInventory (MaterialCostGroupID int, InventoryID int);
 CREATE TABLE MaterialCostTable (MaterialCostGroupID int, MaterialID int, SelectUnitLargeID int, MaterialPrice decimal(18,4),

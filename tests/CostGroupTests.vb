@@ -18,7 +18,7 @@ Public Class CostGroupTests
         Db.Cost.AddUpdateCostGroup(-1, "{ d '2027-03-01' }", "{ d '2027-04-01' }", 7, Db.Cnn)
         Db.Cost.AddUpdateCostGroup(1, "{ d '2027-01-01' }", "{ d '2027-02-01' }", 9, Db.Cnn)
         Assert.Equal({"Winter:1/2027 - 1/2027"}, Database.Col(Db.Cost.MaterialCostGroup(1, Db.Cnn), "DateRangeString"))
-        Assert.Equal({"3"}, Database.Col(Db.Cost.MaterialCostGroup(2, Db.Cnn), "StartMonth"))
+        Assert.Equal({":3/2027 - 3/2027"}, Database.Col(Db.Cost.MaterialCostGroup(2, Db.Cnn), "DateRangeString"))
     End Sub
 
     <Fact>
