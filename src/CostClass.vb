@@ -161,8 +161,8 @@ Partial Public Class CostClass
                 objDB.sqlExecute("create table if not exists " & TableName & " (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), BeginningAmount decimal(18,4), PricePerUnit decimal(18,4), RecTotalPrice decimal(18,4), RecTotalAmount decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
             Else
                 ' Approved type 10 documents of the month supply the beginning price per material
-                ' for this shop.
-                SQL = "select b.ProductID AS MaterialID,b.ProductPricePerUnit from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and  a.documenttypeid=10 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & ShopID.ToString
+                ' for this shop; a material on several lines gets the average of their prices.
+                SQL = "select b.ProductID AS MaterialID,AVG(b.ProductPricePerUnit) from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and  a.documenttypeid=10 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & ShopID.ToString & " group by b.ProductID"
                 objDB.sqlExecute("Drop Table If Exists " & TableName & "_Begin", objCnn)
                 objDB.sqlExecute("create table if not exists " & TableName & "_Begin (MaterialID int, BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
                 objDB.sqlExecute("insert into " & TableName & "_Begin " & SQL, objCnn)
@@ -232,7 +232,7 @@ Partial Public Class CostClass
         End If
 
         Dim SQL As String
-        SQL = "select b.ProductID AS MaterialID,b.ProductPricePerUnit from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documenttypeid=10 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & shopCostType.ToString
+        SQL = "select b.ProductID AS MaterialID,AVG(b.ProductPricePerUnit) from document a, docdetail b, documenttype c where a.documentid=b.documentid and a.shopid=b.shopid and a.documenttypeid=c.documenttypeid and a.shopid=c.shopid and c.langid=1 and c.calculatestandardprofitloss=1 and a.documenttypeid=10 and a.documentstatus=2 and MONTH(a.documentdate) = " & SelMonth.ToString & " AND YEAR(a.documentdate) = " & SelYear.ToString & " and a.productlevelid=" & shopCostType.ToString & " group by b.ProductID"
         objDB.sqlExecute("Drop Table If Exists " & TableName & "_Begin", objCnn)
         objDB.sqlExecute("create table if not exists " & TableName & "_Begin (MaterialID int, BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
         objDB.sqlExecute("insert into " & TableName & "_Begin " & SQL, objCnn)
