@@ -96,8 +96,8 @@ Partial Public Class CostClass
         For I = 0 To dtTable.Rows.Count - 1
             If Not IsDBNull(dtTable.Rows(I)("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(I)("ProductExcludeVAT")) And Not IsDBNull(dtTable.Rows(I)("ServiceChargeVAT")) Then TotalPriceBeforeVATAll += dtTable.Rows(I)("TotalPriceBeforeVAT") + dtTable.Rows(I)("ProductExcludeVAT")
             If Not IsDBNull(dtTable.Rows(I)("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(I)("ProductExcludeVAT")) Then TotalAmountAll += dtTable.Rows(I)("TotalRetailPrice") + dtTable.Rows(I)("ProductExcludeVAT")
-            UnitsProduct += dtTable.Rows(I)("Amount")
-            PackagePrice = PackagePrice + dtTable.Rows(I)("AvgPackageCost") - dtTable.Rows(I)("PackageSalePrice")
+            If Not IsDBNull(dtTable.Rows(I)("Amount")) Then UnitsProduct += dtTable.Rows(I)("Amount")
+            If Not IsDBNull(dtTable.Rows(I)("PackageSalePrice")) And Not IsDBNull(dtTable.Rows(I)("AvgPackageCost")) Then PackagePrice = PackagePrice + dtTable.Rows(I)("AvgPackageCost") - dtTable.Rows(I)("PackageSalePrice")
         Next
 
         TotalAmountBeforeDeptAll = TotalPriceBeforeVATAll + PackagePrice

@@ -125,9 +125,9 @@ Partial Public Class CostClass
         ' subtotal percentage divides by these report-wide figures, not by the group's own
         ' totals.
         For i = 0 To dtTable.Rows.Count - 1
-            summaryCount += dtTable.Rows(i).Item("Amount")
-            summaryAmount += dtTable.Rows(i).Item("SalePrice")
-            summaryRetailPrice += dtTable.Rows(i).Item("TotalRetailPrice")
+            If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then summaryCount += dtTable.Rows(i).Item("Amount")
+            If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then summaryAmount += dtTable.Rows(i).Item("SalePrice")
+            If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then summaryRetailPrice += dtTable.Rows(i).Item("TotalRetailPrice")
             If Not IsDBNull(dtTable.Rows(i).Item("TotalCost")) Then
                 totalCostPrice += dtTable.Rows(i).Item("TotalCost")
             End If
@@ -284,8 +284,10 @@ Partial Public Class CostClass
             ' The discount shown is always TotalRetailPrice minus SalePrice. This assignment
             ' overwrites the component sums built just above, so those sums only reach
             ' ArrTempOtherDiscount. For example, retail 120 and sale 100 show a discount of
-            ' 20, whatever the individual discount columns hold.
-            TotalCalcDiscount = dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("SalePrice")
+            ' 20, whatever the individual discount columns hold. A missing price counts as 0,
+            ' as its cell shows.
+            If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then TotalCalcDiscount = dtTable.Rows(i).Item("TotalRetailPrice") Else TotalCalcDiscount = 0
+            If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then TotalCalcDiscount -= dtTable.Rows(i).Item("SalePrice")
 
             ' SubtotalEachProductOtherDiscount is the group's discount subtotal.
             ' subTotalDiscountAmount feeds the grand total.

@@ -63,7 +63,7 @@ Partial Public Class CostClass
         TotalRetailValue = 0
         Dim AmountSum As Double = 0
         For i = 0 To dtTable.Rows.Count - 1
-            AmountSum += dtTable.Rows(i).Item("Amount")
+            If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then AmountSum += dtTable.Rows(i).Item("Amount")
 
             If IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then dtTable.Rows(i).Item("SalePrice") = 0
             TotalSalesValue += dtTable.Rows(i).Item("SalePrice")

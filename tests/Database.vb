@@ -85,6 +85,14 @@ Public Class Database
              "INSERT INTO ProductCostTable (ProductCostGroupID, ProductID, ProductCost) VALUES (1, 1, 15), (1, 2, 25), (1, 3, 4), (1, 6, 100), (2, 1, 99), (3, 1, 77)")
     End Sub
 
+    ''' <summary>Green tea (7), with no cost, in a department of its own (Tea) in Drinks: one line on bill 1 with no quantity and no retail price, sold at 20 with 5 member discount.</summary>
+    Public Sub LineWithoutQuantityOrRetail()
+        Exec("INSERT INTO ProductDept (ProductDeptID, ProductGroupID, ProductDeptCode, ProductDeptName) VALUES (5, 2, 'D5', 'Tea')",
+             "INSERT INTO Products (ProductID, ProductCode, ProductName, ProductDeptID) VALUES (7, 'G7', 'Green tea', 5)",
+             "INSERT INTO OrderDetail (TransactionID, ComputerID, OrderDetailID, ProductID, ProductSetType, Amount) VALUES (1, 1, 4, 7, 0, NULL)",
+             "INSERT INTO OrderDiscountDetail (TransactionID, ComputerID, OrderDetailID, TotalRetailPrice, TotalPrice, SalePrice, MemberDiscount) VALUES (1, 1, 4, NULL, 20, 20, 5)")
+    End Sub
+
     ''' <summary>The text of each cell of the first report row that holds the label.</summary>
     Public Shared Function Cells(ByVal html As String, ByVal label As String) As String()
         Dim row As String = html.Split("<tr").First(Function(r) r.Contains(label))

@@ -63,4 +63,11 @@ Public Class SaleCostByDeptTests
                 "INSERT INTO OrderDiscountDetail (TransactionID, ComputerID, OrderDetailID, TotalRetailPrice, TotalPrice, SalePrice) VALUES (7, 1, 1, 300, 300, 300)")
         Assert.Equal({"321.00", "100.00%"}, Database.Cells(Report(7), "Grand Total").Skip(6).Take(2))
     End Sub
+
+    <Fact>
+    Public Sub ALineWithNoQuantityOrRetailLeavesThoseCellsEmpty()
+        Db.UnitCosts()
+        Db.LineWithoutQuantityOrRetail()
+        Assert.Equal({"D5", "Tea", "-", "-", "0.00", "0.00%", "5.00", "0.00", "0.00%", "0.00", "0.00", "0.00%"}, Database.Cells(Report(), "Tea"))
+    End Sub
 End Class

@@ -50,4 +50,14 @@ Public Class SaleCostByProductDeptTests
         Assert.DoesNotContain("Soup", html)
         Assert.Equal({"Grand Total", "3.5", "100.00%", "790.00", "100.00%", "100.00", "690.00", "100.00%", "237.50", "34.42%", "452.50", "65.58%", ""}, Database.Cells(html, "Grand Total"))
     End Sub
+
+    <Fact>
+    Public Sub ALineWithNoQuantityOrRetailCountsThemAsZero()
+        Db.UnitCosts()
+        Db.LineWithoutQuantityOrRetail()
+        Dim html As String = Report()
+        ' The discount is retail 0 less sale 20; the tea has no cost.
+        Assert.Equal({"2)", "D5", "Tea", "-", "-", "-", "0.00", "0.00%", "-20.00", "20.00", "2.04%", "0.00", "0.00", "20.00", "100.00%", ""}, Database.Cells(html, "Tea"))
+        Assert.Equal({"Grand Total", "7.0", "100.00%", "1,080.00", "100.00%", "100.00", "980.00", "100.00%", "273.50", "27.91%", "706.50", "72.09%", ""}, Database.Cells(html, "Grand Total"))
+    End Sub
 End Class

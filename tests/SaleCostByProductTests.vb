@@ -69,4 +69,16 @@ Public Class SaleCostByProductTests
         Assert.Equal(SetByParts, Database.Cells(html, "Lunch set"))
         Assert.Equal(GrandByParts, Database.Cells(html, "Grand Total"))
     End Sub
+
+    <Fact>
+    Public Sub ALineWithNoQuantityOrRetailCountsThemAsZeroInBothForms()
+        Db.UnitCosts()
+        Db.LineWithoutQuantityOrRetail()
+        For Each old In {False, True}
+            Dim html As String = Report(0, old)
+            ' The discount is retail 0 less sale 20; the tea has no cost.
+            Assert.Equal({"1)", "G7", "Green tea", "-", "-", "-", "0.00", "0.00%", "-20.00", "20.00", "2.04%", "0.00", "0.00", "0.00", "20.00", "100.00%", "N"}, Database.Cells(html, "Green tea"))
+            Assert.Equal({"Grand Total", "7.0", "100.00%", "1,080.00", "100.00%", "100.00", "980.00", "100.00%", "", "273.50", "27.91%", "706.50", "72.09%", ""}, Database.Cells(html, "Grand Total"))
+        Next
+    End Sub
 End Class

@@ -83,9 +83,9 @@ Namespace Global.CostingClass
                 ' since every percentage column divides by them. TotalSale sums Amount, TotalQty
                 ' sums SalePrice and TotalRelaPriceTypeTotal sums TotalRetailPrice.
                 For i = 0 To dtTable.Rows.Count - 1
-                    TotalSale += dtTable.Rows(i).Item("Amount")
-                    TotalQty += dtTable.Rows(i).Item("SalePrice")
-                    TotalRelaPriceTypeTotal += dtTable.Rows(i).Item("TotalRetailPrice")
+                    If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then TotalSale += dtTable.Rows(i).Item("Amount")
+                    If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then TotalQty += dtTable.Rows(i).Item("SalePrice")
+                    If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then TotalRelaPriceTypeTotal += dtTable.Rows(i).Item("TotalRetailPrice")
                     If Not IsDBNull(dtTable.Rows(i).Item("CostPerUnit")) Then
                         ' With batch costing (any value other than -1), CostPerUnit on
                         ' ProductSetType 6 or 7 already holds the whole line cost, so it is added
@@ -302,8 +302,9 @@ Namespace Global.CostingClass
                     End If
 
                     ' The discount column is retail value minus sale. For example, 120.00 retail
-                    ' sold for 100.00 shows 20.00.
-                    DiscountValue = dtTable.Rows(i).Item("TotalRetailPrice") - dtTable.Rows(i).Item("SalePrice")
+                    ' sold for 100.00 shows 20.00. A missing price counts as 0, as its cell shows.
+                    If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then DiscountValue = dtTable.Rows(i).Item("TotalRetailPrice") Else DiscountValue = 0
+                    If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then DiscountValue -= dtTable.Rows(i).Item("SalePrice")
                     LastMarginValue_dec += DiscountValue
                     SalesCostGrandTotal += DiscountValue
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DiscountValue), "##,##0.00") & "</td>"
