@@ -103,14 +103,14 @@ Partial Public Class CostClass
         TotalAmountBeforeDeptAll = TotalPriceBeforeVATAll + PackagePrice
         For I = 0 To dtTable.Rows.Count - 1
 
-            ' A null group ID is treated as 0. DeptID also starts at 0, so a header is written
-            ' only when this row's group differs from the previous row's.
+            ' A null group ID is treated as 0. The first row always gets a header; after it, a
+            ' header is written only when this row's group differs from the previous row's.
             If Not IsDBNull(dtTable.Rows(I)("ProductGroupID")) Then
                 ProductGroup = dtTable.Rows(I)("ProductGroupID")
             Else
                 ProductGroup = 0
             End If
-            If DeptID <> ProductGroup Then
+            If DeptID <> ProductGroup Or I = 0 Then
                 If I <> 0 Then
                     outputString &= "<tr bgColor=""" & RowColor & """>"
                     outputString += "<td colspan=""2"" align=""right"" class=""" + TDClass + """>" + "Total for " + dtTable.Rows(I - 1)("ProductGroupName") + "</td>"

@@ -149,9 +149,9 @@ Partial Public Class CostClass
 
             ' Groups are found by comparing each row's group code with the previous row's, so
             ' rows must arrive sorted by group. If one group's rows are split apart, that
-            ' group gets two headers and two subtotals. The previous code starts as "", so a
-            ' first row with a null or empty group code gets no header row.
-            If (strEachProductDeptGroup <> TempProductGroupCode) Then
+            ' group gets two headers and two subtotals. The first row always gets a header,
+            ' even when its group code is null or empty.
+            If (strEachProductDeptGroup <> TempProductGroupCode) Or i = 0 Then
                 If (i <> 0) Then
                     outputString &= "<tr bgColor=""" & strBG & """>"
                     ' The subtotal belongs to the group that just ended, so its name comes

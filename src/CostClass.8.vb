@@ -94,7 +94,7 @@ Partial Public Class CostClass
                 strProductDeptCodeRow = ""
             End If
 
-            If strProductGroupCodeControl = strProductGroupCodeRow And strProductDeptCodeControl = strProductDeptCodeRow Then
+            If strProductGroupCodeControl = strProductGroupCodeRow And strProductDeptCodeControl = strProductDeptCodeRow And i <> 0 Then
             Else
                 If Not i = 0 Then
                     outputString &= "<tr bgColor=""" & tmpBGColor & """>"

@@ -114,10 +114,10 @@ Namespace Global.CostingClass
                     Else
                         ProductSubDeptCode = ""
                     End If
-                    ' A new header is written when the group code or the department code differs
-                    ' from the previous row. A change of department inside the same group closes
-                    ' only the department; 129 handles the group.
-                    If Not (LastProductTypeCode = ProductDeptCode And LastProductSubTypeCode = ProductSubDeptCode) Then
+                    ' A new header is written for the first row, and when the group code or the
+                    ' department code differs from the previous row. A change of department inside
+                    ' the same group closes only the department; 129 handles the group.
+                    If Not (LastProductTypeCode = ProductDeptCode And LastProductSubTypeCode = ProductSubDeptCode) Or i = 0 Then
                         ' The first row has no previous department to close.
                         If i <> 0 Then
 
