@@ -101,17 +101,17 @@ Partial Public Class CostClass
     End Function
 
     Function FlexibleProductStdCost(ByVal ProductID As Integer, ByVal ShopID As Integer, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal expandAllReceipt As Boolean, ByVal objCnn As MySqlConnection) As DataTable
-        Dim tmp As String
+        Dim UniqueID As String
         Dim dt As DataTable
         Dim sSql As String
         Dim tmpOrder As String
         Dim tmpProduct As String
         Dim tmpMaterialStdCost As String
 
-        tmp = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        UniqueID = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
         sSql = ""
-        tmpOrder = "DummyFlexibleOrder_" & tmp
-        tmpProduct = "DummyFlexibleProduct_" & tmp
+        tmpOrder = "DummyFlexibleOrder_" & UniqueID
+        tmpProduct = "DummyFlexibleProduct_" & UniqueID
         objDB.sqlExecute("DROP TABLE IF EXISTS " & tmpOrder, objCnn)
         objDB.sqlExecute("create table if not exists " & tmpOrder & " (TransactionID int, ComputerID int, OrderDetailID int, SaleDate datetime, ProductID int, Amount decimal(18,4), SubProductID int, SubAmount decimal(18,4), ProductSet tinyint, SaleMode tinyint)", objCnn)
 
@@ -224,7 +224,7 @@ Partial Public Class CostClass
             objDB.sqlExecute(sSql, objCnn)
         End If
 
-        tmpMaterialStdCost = "StdCost" & tmp
+        tmpMaterialStdCost = "StdCost" & UniqueID
         MaterialStdCost(tmpMaterialStdCost, SelMonth, SelYear, ShopID, objCnn)
 
         If expandAllReceipt Then

@@ -31,33 +31,32 @@ Partial Public Class CostClass
         SetMaterialPrice = objDB.List(strSelect, objCnn)
     End Function
     Public Function UpdateMaterialPrice(ByVal Request As Object, ByVal objCnn As MySqlConnection) As String
-        Dim po As System.Collections.Specialized.NameValueCollection
-        po = Request.Form
-        Dim str As String() = po.AllKeys
-        Dim Temp As DataTable
+        Dim FormFields As System.Collections.Specialized.NameValueCollection
+        FormFields = Request.Form
+        Dim keys As String() = FormFields.AllKeys
+        Dim rsExisting As DataTable
         Dim i As Integer
-        Dim StrArray As String()
+        Dim KeyParts As String()
         Dim Update_LastDateTime As String
-        Dim OrderNo As String
-        Dim myvalue As String
-        Dim mystr As String = "Test Result<br>"
-        For i = 0 To str.GetUpperBound(0)
-            Dim mystring As String = str(i)
-            StrArray = mystring.Split(New [Char]() {":"})
-            If StrArray.Length = 2 Then
-                If StrArray(0) = "MaterialID" And IsNumeric(StrArray(1)) And IsNumeric(Request.Form(str(i))) And IsNumeric(Request.Form("MaterialCostGroupIDUpdate")) Then
-                    Temp = objDB.List("select MaterialID from MaterialTransferPriceTable where MaterialID=" & StrArray(1) & " AND MaterialCostGroupID=" & Request.Form("MaterialCostGroupIDUpdate").ToString, objCnn)
-                    OrderNo = "MaterialUnit:" & StrArray(1)
-                    If IsNumeric(Request.Form(OrderNo)) Then
-                        Dim TempUnitRatio As DataTable = objDB.List("SELECT * FROM UnitRatio WHERE UnitLargeID=" + Request.Form(OrderNo), objCnn)
-                        If Temp.Rows.Count = 0 Then
-                            myvalue = "insert into MaterialTransferPriceTable (MaterialCostGroupID,MaterialID,SelectUnitLargeID,MaterialPrice,UnitSmallID,UnitSmallRatio) values (" + Request.Form("MaterialCostGroupIDUpdate").ToString + "," + StrArray(1) + "," + Request.Form(OrderNo) + "," + Replace(Request.Form(str(i)), ",", "") + "," + TempUnitRatio.Rows(0).Item("UnitSmallID").ToString + "," + TempUnitRatio.Rows(0).Item("UnitSmallRatio").ToString + ")"
-                            objDB.sqlExecute(myvalue, objCnn)
+        Dim LargeName As String
+        Dim sqlStr As String
+        Dim ResultStr As String = "Test Result<br>"
+        For i = 0 To keys.GetUpperBound(0)
+            KeyParts = keys(i).Split(New [Char]() {":"})
+            If KeyParts.Length = 2 Then
+                If KeyParts(0) = "MaterialID" And IsNumeric(KeyParts(1)) And IsNumeric(Request.Form(keys(i))) And IsNumeric(Request.Form("MaterialCostGroupIDUpdate")) Then
+                    rsExisting = objDB.List("select MaterialID from MaterialTransferPriceTable where MaterialID=" & KeyParts(1) & " AND MaterialCostGroupID=" & Request.Form("MaterialCostGroupIDUpdate").ToString, objCnn)
+                    LargeName = "MaterialUnit:" & KeyParts(1)
+                    If IsNumeric(Request.Form(LargeName)) Then
+                        Dim TempUnitRatio As DataTable = objDB.List("SELECT * FROM UnitRatio WHERE UnitLargeID=" + Request.Form(LargeName), objCnn)
+                        If rsExisting.Rows.Count = 0 Then
+                            sqlStr = "insert into MaterialTransferPriceTable (MaterialCostGroupID,MaterialID,SelectUnitLargeID,MaterialPrice,UnitSmallID,UnitSmallRatio) values (" + Request.Form("MaterialCostGroupIDUpdate").ToString + "," + KeyParts(1) + "," + Request.Form(LargeName) + "," + Replace(Request.Form(keys(i)), ",", "") + "," + TempUnitRatio.Rows(0).Item("UnitSmallID").ToString + "," + TempUnitRatio.Rows(0).Item("UnitSmallRatio").ToString + ")"
+                            objDB.sqlExecute(sqlStr, objCnn)
                         Else
-                            myvalue = "update MaterialTransferPriceTable set MaterialPrice=" + Replace(Request.Form(str(i)), ",", "") + ",SelectUnitLargeID=" + Request.Form(OrderNo) + ",UnitSmallID=" + TempUnitRatio.Rows(0).Item("UnitSmallID").ToString + ",UnitSmallRatio=" + TempUnitRatio.Rows(0).Item("UnitSmallRatio").ToString + " where MaterialID=" + StrArray(1) + " AND MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString
-                            objDB.sqlExecute(myvalue, objCnn)
+                            sqlStr = "update MaterialTransferPriceTable set MaterialPrice=" + Replace(Request.Form(keys(i)), ",", "") + ",SelectUnitLargeID=" + Request.Form(LargeName) + ",UnitSmallID=" + TempUnitRatio.Rows(0).Item("UnitSmallID").ToString + ",UnitSmallRatio=" + TempUnitRatio.Rows(0).Item("UnitSmallRatio").ToString + " where MaterialID=" + KeyParts(1) + " AND MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString
+                            objDB.sqlExecute(sqlStr, objCnn)
                         End If
-                        mystr = mystr & "<br>" & myvalue
+                        ResultStr = ResultStr & "<br>" & sqlStr
                     End If
                 End If
             End If

@@ -8,22 +8,22 @@ Partial Public Class CostClass
     Public Function UpdateProductCost(ByVal Request As Object, ByVal objCnn As MySqlConnection) As String
         Dim FormFields As Collections.Specialized.NameValueCollection = Request.Form
         Dim keys As String() = FormFields.AllKeys()
-        Dim rsInsert As DataTable
+        Dim rsExisting As DataTable
         Dim sqlStr As String
         Dim ResultStr As String = "Test Result<br>"
 
         For i As Integer = 0 To keys.GetUpperBound(0)
-            Dim DataAry1() As String = keys(i).Split("^")
-            If (DataAry1.Length = 2) Then
-                If DataAry1(0) = "ProductCode" And IsNumeric(Request.Form(keys(i))) = True Then
-                    Dim StrSQLCheck As String = "select ProductCode from ProductCostTable where ProductCode='" & MySqlHelper.EscapeString(DataAry1(1)) & "'"
+            Dim KeyParts() As String = keys(i).Split("^")
+            If (KeyParts.Length = 2) Then
+                If KeyParts(0) = "ProductCode" And IsNumeric(Request.Form(keys(i))) = True Then
+                    Dim StrSQLCheck As String = "select ProductCode from ProductCostTable where ProductCode='" & MySqlHelper.EscapeString(KeyParts(1)) & "'"
 
-                    rsInsert = objDB.List(StrSQLCheck, objCnn)
-                    If rsInsert.Rows.Count = 0 Then
-                        sqlStr = "insert into ProductCostTable (ProductCode,ProductCost) values ('" & MySqlHelper.EscapeString(DataAry1(1)) & "'," & Replace(Request.Form(keys(i)), ",", "") & ")"
+                    rsExisting = objDB.List(StrSQLCheck, objCnn)
+                    If rsExisting.Rows.Count = 0 Then
+                        sqlStr = "insert into ProductCostTable (ProductCode,ProductCost) values ('" & MySqlHelper.EscapeString(KeyParts(1)) & "'," & Replace(Request.Form(keys(i)), ",", "") & ")"
                         objDB.sqlExecute(sqlStr, objCnn)
                     Else
-                        sqlStr = "update ProductCostTable set ProductCost='" & Replace(Request.Form(keys(i)), ",", "") & "' where ProductCode='" & MySqlHelper.EscapeString(DataAry1(1)) & "'"
+                        sqlStr = "update ProductCostTable set ProductCost='" & Replace(Request.Form(keys(i)), ",", "") & "' where ProductCode='" & MySqlHelper.EscapeString(KeyParts(1)) & "'"
                         objDB.sqlExecute(sqlStr, objCnn)
                     End If
 
@@ -39,7 +39,7 @@ Partial Public Class CostClass
         Dim FormFields As Collections.Specialized.NameValueCollection = Request.Form
         Dim keys As String() = FormFields.AllKeys()
 
-        Dim rsInsert As DataTable
+        Dim rsExisting As DataTable
 
         Dim sqlCheck As String
         Dim sqlStr As String
@@ -50,19 +50,19 @@ Partial Public Class CostClass
         Dim ResultStr As String = "Test Result<br>"
 
         For i As Integer = 0 To keys.GetUpperBound(0)
-            Dim DataAry1() As String = keys(i).Split(":")
+            Dim KeyParts() As String = keys(i).Split(":")
 
-            If (DataAry1.Length = 2) Then
-                If DataAry1(0) = "ProductID" And hasProductCostGroupID And IsNumeric(DataAry1(1)) = True And IsNumeric(Request.Form(keys(i))) = True Then
-                    sqlCheck = "Select ProductID from ProductCostTable Where ProductID=" & DataAry1(1) & " AND ProductCostGroupID=" & productCostGroupID.ToString()
+            If (KeyParts.Length = 2) Then
+                If KeyParts(0) = "ProductID" And hasProductCostGroupID And IsNumeric(KeyParts(1)) = True And IsNumeric(Request.Form(keys(i))) = True Then
+                    sqlCheck = "Select ProductID from ProductCostTable Where ProductID=" & KeyParts(1) & " AND ProductCostGroupID=" & productCostGroupID.ToString()
 
-                    rsInsert = objDB.List(sqlCheck, objCnn)
+                    rsExisting = objDB.List(sqlCheck, objCnn)
 
-                    If rsInsert.Rows.Count = 0 Then
-                        sqlStr = "Insert into ProductCostTable (ProductCostGroupID, ProductID, ProductCost) values (" & productCostGroupID.ToString() & "," & DataAry1(1) & "," & Replace(Request.Form(keys(i)), ",", "") & ")"
+                    If rsExisting.Rows.Count = 0 Then
+                        sqlStr = "Insert into ProductCostTable (ProductCostGroupID, ProductID, ProductCost) values (" & productCostGroupID.ToString() & "," & KeyParts(1) & "," & Replace(Request.Form(keys(i)), ",", "") & ")"
                         objDB.sqlExecute(sqlStr, objCnn)
                     Else
-                        sqlStr = "Update ProductCostTable set ProductCost = " & Replace(Request.Form(keys(i)), ",", "") & " Where ProductID=" & DataAry1(1) & " AND ProductCostGroupID=" & productCostGroupID.ToString()
+                        sqlStr = "Update ProductCostTable set ProductCost = " & Replace(Request.Form(keys(i)), ",", "") & " Where ProductID=" & KeyParts(1) & " AND ProductCostGroupID=" & productCostGroupID.ToString()
                         objDB.sqlExecute(sqlStr, objCnn)
                     End If
                     ResultStr = ResultStr & "<br>" & sqlStr
@@ -187,7 +187,7 @@ Partial Public Class CostClass
         Dim FormFields As Collections.Specialized.NameValueCollection = Request.Form
         Dim keys As String() = FormFields.AllKeys()
 
-        Dim rsInsert, rsUnitRatio As DataTable
+        Dim rsExisting, rsUnitRatio As DataTable
 
         Dim sqlCheck, SqlUnitRatio As String
 
@@ -198,14 +198,14 @@ Partial Public Class CostClass
         Dim ResultStr As String = "Test Result<br>"
 
         For i As Integer = 0 To keys.GetUpperBound(0)
-            Dim DataAry1() As String = keys(i).Split(":")
+            Dim KeyParts() As String = keys(i).Split(":")
 
-            If (DataAry1.Length = 2) Then
-                If DataAry1(0) = "MaterialID" And hasMaterialCostGroupID And IsNumeric(DataAry1(1)) = True And IsNumeric(Request.Form(keys(i))) = True Then
-                    sqlCheck = "Select MaterialID from MaterialCostTable Where MaterialID=" & DataAry1(1) & " AND MaterialCostGroupID=" & materialCostGroupID.ToString()
+            If (KeyParts.Length = 2) Then
+                If KeyParts(0) = "MaterialID" And hasMaterialCostGroupID And IsNumeric(KeyParts(1)) = True And IsNumeric(Request.Form(keys(i))) = True Then
+                    sqlCheck = "Select MaterialID from MaterialCostTable Where MaterialID=" & KeyParts(1) & " AND MaterialCostGroupID=" & materialCostGroupID.ToString()
 
-                    rsInsert = objDB.List(sqlCheck, objCnn)
-                    Dim LargeName As String = "MaterialUnit:" & DataAry1(1)
+                    rsExisting = objDB.List(sqlCheck, objCnn)
+                    Dim LargeName As String = "MaterialUnit:" & KeyParts(1)
                     Dim LargeID
                     LargeID = Request.Form(LargeName)
 
@@ -213,14 +213,14 @@ Partial Public Class CostClass
                         SqlUnitRatio = "SELECT * FROM UnitRatio WHERE UnitLargeID=" + Request.Form(LargeName)
                         rsUnitRatio = objDB.List(SqlUnitRatio, objCnn)
 
-                        If rsInsert.Rows.Count = 0 Then
+                        If rsExisting.Rows.Count = 0 Then
                             sqlStr = "Insert into MaterialCostTable (MaterialCostGroupID,MaterialID,SelectUnitLargeID,MaterialPrice,UnitSmallID,UnitSmallRatio) " & _
-                                     "values (" & materialCostGroupID.ToString() & "," & DataAry1(1) & "," & Request.Form(LargeName) & "," & Replace(Request.Form(keys(i)), ",", "") & "," & rsUnitRatio.Rows(0).Item("UnitSmallID").ToString() & "," & rsUnitRatio.Rows(0).Item("UnitSmallRatio").ToString() & ")"
+                                     "values (" & materialCostGroupID.ToString() & "," & KeyParts(1) & "," & Request.Form(LargeName) & "," & Replace(Request.Form(keys(i)), ",", "") & "," & rsUnitRatio.Rows(0).Item("UnitSmallID").ToString() & "," & rsUnitRatio.Rows(0).Item("UnitSmallRatio").ToString() & ")"
                             objDB.sqlExecute(sqlStr, objCnn)
                         Else
                             sqlStr = "Update MaterialCostTable set MaterialPrice=" & Replace(Request.Form(keys(i)), ",", "") & ",SelectUnitLargeID=" & Request.Form(LargeName) & _
                                      ",UnitSmallID=" & rsUnitRatio.Rows(0).Item("UnitSmallID").ToString() & ",UnitSmallRatio=" & rsUnitRatio.Rows(0).Item("UnitSmallRatio").ToString() & _
-                                     " where MaterialID=" & DataAry1(1) & " AND MaterialCostGroupID=" & materialCostGroupID.ToString()
+                                     " where MaterialID=" & KeyParts(1) & " AND MaterialCostGroupID=" & materialCostGroupID.ToString()
                             objDB.sqlExecute(sqlStr, objCnn)
                         End If
 

@@ -15,14 +15,14 @@ Partial Public Class CostClass
     '======================================================================================
     Public Function ProductStdCost(ByRef ReturnCostTable As String, ByVal ShopID As Integer, ByVal SelMonth As Integer, ByVal SelYear As Integer, _
                                         ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As MySqlConnection) As Boolean
-        Dim CloseFlag As Integer = -2
+        Dim CostingType As Integer = -2
         Dim dt As DataTable = objDB.List("select * from ProgramPropertyValue where ProgramTypeID=2 AND PropertyID=4 AND KeyID=1", objCnn)
-        If dt.Rows.Count = 1 Then CloseFlag = dt.Rows(0).Item("PropertyValue")
+        If dt.Rows.Count = 1 Then CostingType = dt.Rows(0).Item("PropertyValue")
 
         Dim IsError As Boolean
         Dim strSQL As String = ""
 
-        If CloseFlag = -1 Then
+        If CostingType = -1 Then
             Dim clsCfgPrefer As New BackOfficeClass.Configuration.CPreferences
             If clsCfgPrefer.CheckColumnExist("ProductCostTable", "ProductID", objCnn) = False Then
                 strSQL = "select ProductID,ProductCost from Products a, ProductCostTable b where a.ProductCode=b.ProductCode"

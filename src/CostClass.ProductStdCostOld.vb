@@ -14,15 +14,15 @@ Partial Public Class CostClass
 
 
         'Get Calculation-Option
-        Dim IsUseProductCostTable As Integer = -2
+        Dim CostingType As Integer = -2
         Dim ProgramPropertyValueTbl As DataTable = objDB.List("select * from ProgramPropertyValue where ProgramTypeID=2 AND PropertyID=4 AND KeyID=1", objCnn)
         If ProgramPropertyValueTbl.Rows.Count = 1 Then
-            IsUseProductCostTable = ProgramPropertyValueTbl.Rows(0)("PropertyValue")
+            CostingType = ProgramPropertyValueTbl.Rows(0)("PropertyValue")
         End If
         Dim ret As Boolean
         Dim tmpSql As String = ""
 
-        If IsUseProductCostTable = -1 Then
+        If CostingType = -1 Then
             'User ProductCostTable
             tmpSql = "select a.ProductID,ProductCost from Products a, ProductCostTable b where a.ProductCode=b.ProductCode"
 
@@ -32,9 +32,9 @@ Partial Public Class CostClass
         Else
 
             'Standard
-            Dim QListInstockProduct As Boolean = True
+            Dim blnSCOrRFCooking As Boolean = True
 
-            If QListInstockProduct = False Then
+            If blnSCOrRFCooking = False Then
                 tmpSql = "select a.ProductID,ProductSet, c.MaterialID, c.MaterialAmount, c.UnitSmallID, a.Deleted" & _
             " from Products a left outer join pcomponentgroup b on a.productid=b.productid" & _
             " left outer join productcomponent c on b.pgroupid=c.pgroupid and b.productid=c.productid" & _

@@ -32,8 +32,7 @@ Partial Public Class CostClass
             End If
         End If
 
-        Dim DT As DataTable = objDB.List(SQL, objCnn)
-        Return DT
+        Return objDB.List(SQL, objCnn)
     End Function
 
     ''' <summary>
@@ -96,9 +95,9 @@ Partial Public Class CostClass
         If calculatePropertyValue = -2 Then ''FIFO
             '' get inventory groups 
             Dim calculateCostGroupDT As DataTable
-            Dim materialCostGrpIDs As Boolean
-            materialCostGrpIDs = getProp.CheckTableExist("MaterialCostGroupLinkInventory", objCnn)
-            If materialCostGrpIDs = True Then
+            Dim linkTableExists As Boolean
+            linkTableExists = getProp.CheckTableExist("MaterialCostGroupLinkInventory", objCnn)
+            If linkTableExists = True Then
                 calculateCostGroupDT = objDB.List("select * from MaterialCostGroupLinkInventory", objCnn)
             Else
                 calculateCostGroupDT = objDB.List("select * from Property where 0=1", objCnn)
@@ -296,8 +295,7 @@ Partial Public Class CostClass
                 End If
             End If
         End If
-        Dim DT As DataTable = objDB.List(SQL, objCnn)
-        Return DT
+        Return objDB.List(SQL, objCnn)
     End Function
 
     ''' <summary>
@@ -410,7 +408,6 @@ Partial Public Class CostClass
             ParamSpec = ParamSpec & " AND pd.ProductDeptID=" & productDeptID.ToString
         End If
 
-        Dim tmpDT As DataTable
         ' The left join keeps products with no cost in this cost group, giving NULL ProductCost
         ' and ProductCostGroupID. Only groups whose ProductLevelID equals shopID are listed.
         SQL = "select pg.*, pd.*,a.*, b.ProductCost, b.ProductCostGroupID " &
@@ -420,8 +417,7 @@ Partial Public Class CostClass
             "Where pg.Deleted = 0 AND pd.Deleted=0 and a.Deleted=0 AND pg.ProductLevelID = " & shopID & " " & ParamSpec & " Order by " & OrderParam
 
         InsertErrorDetail(objDB, objCnn, SQL)
-        tmpDT = objDB.List(SQL, objCnn)
-        Return tmpDT
+        Return objDB.List(SQL, objCnn)
     End Function
 
 End Class
