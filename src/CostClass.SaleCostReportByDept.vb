@@ -17,19 +17,19 @@ Partial Public Class CostClass
         Dim i As Integer
         Dim SqlStr As String
         Dim WhereStr As String = ""
-        Dim VatSqlStr As String
-        Dim CreditSqlStr As String
+        Dim WherePayDate As String
+        Dim SaleDateQueryStr As String
         Dim GroupByStr As String
 
 
         Dim objPref As New CPreferences
-        Dim ProductType As DataTable
+        Dim dtPref As DataTable
 
         Dim CopySaleTableExtention As String
         Dim CopySaleTableExtentionZero As String
 
-        ProductType = objPref.PropertyInfo(1, objCnn)
-        If ProductType.Rows(0)("ImportDataToCopyTable") = 1 Then
+        dtPref = objPref.PropertyInfo(1, objCnn)
+        If dtPref.Rows(0)("ImportDataToCopyTable") = 1 Then
             For i = 1 To 4 - Len(ShopID.ToString())
                 CopySaleTableExtentionZero = CopySaleTableExtentionZero & "0"
             Next
@@ -44,26 +44,26 @@ Partial Public Class CostClass
 
         If ShopID > 0 Then
             WhereStr = WhereStr + " AND a.ShopID IN (" + ShopID.ToString() + ")"
-            VatSqlStr = VatSqlStr + " AND ShopID IN (" + ShopID.ToString() + ")"
-            CreditSqlStr = CreditSqlStr + " AND a.ShopID IN (" + ShopID.ToString() + ")"
+            WherePayDate = WherePayDate + " AND ShopID IN (" + ShopID.ToString() + ")"
+            SaleDateQueryStr = SaleDateQueryStr + " AND a.ShopID IN (" + ShopID.ToString() + ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             WhereStr = WhereStr + " AND (a.SaleDate >= " + StartDate + " AND a.SaleDate < " + EndDate + ")"
-            VatSqlStr = VatSqlStr + " AND (PayDate >= " + StartDate + " AND PayDate < " + EndDate + ")"
-            CreditSqlStr = CreditSqlStr + " AND (a.SaleDate >= " + StartDate + " AND a.SaleDate < " + EndDate + ")"
+            WherePayDate = WherePayDate + " AND (PayDate >= " + StartDate + " AND PayDate < " + EndDate + ")"
+            SaleDateQueryStr = SaleDateQueryStr + " AND (a.SaleDate >= " + StartDate + " AND a.SaleDate < " + EndDate + ")"
         End If
 
-        If Trim(VatSqlStr) = "" Then
-            VatSqlStr = " AND 0=1"
-            CreditSqlStr = " AND 0=1"
+        If Trim(WherePayDate) = "" Then
+            WherePayDate = " AND 0=1"
+            SaleDateQueryStr = " AND 0=1"
         End If
 
         GroupByStr = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
         Dim strTransactionStatusID As String = ""
 
-        SqlStr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" + CopySaleTableExtention + " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " + VatSqlStr + " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
+        SqlStr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" + CopySaleTableExtention + " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " + WherePayDate + " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
         PayByCreditMoney = objDB.List(SqlStr, objCnn)
 
 
@@ -76,7 +76,7 @@ Partial Public Class CostClass
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceCharge", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
 
-        SqlStr = "select a.transactionid,a.computerid,b.OrderDetailID,b.HasServiceCharge,IF(b.OrderStatusID = 1,c.TotalRetailPrice,0) AS SalePriceBeforeVAT  FROM ordertransaction" + CopySaleTableExtention + " a, orderdetail" + CopySaleTableExtention + " b , orderdiscountdetail" + CopySaleTableExtention + " c WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5,9) AND a.TransactionStatusID=2 " + CreditSqlStr
+        SqlStr = "select a.transactionid,a.computerid,b.OrderDetailID,b.HasServiceCharge,IF(b.OrderStatusID = 1,c.TotalRetailPrice,0) AS SalePriceBeforeVAT  FROM ordertransaction" + CopySaleTableExtention + " a, orderdetail" + CopySaleTableExtention + " b , orderdiscountdetail" + CopySaleTableExtention + " c WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5,9) AND a.TransactionStatusID=2 " + SaleDateQueryStr
 
         objDB.sqlExecute("create table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleBeforeVAT ADD PRIMARY KEY (TransactionID,ComputerID,OrderDetailID)", objCnn)

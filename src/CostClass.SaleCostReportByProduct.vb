@@ -23,7 +23,7 @@ Partial Public Class CostClass
         Dim tmpAdditionalRevenue As String
         Dim tmpPricePromotionDiscount As String
         Dim i, k As Integer
-        Dim CategoryString As String = ""
+        Dim ShopListCode As String = ""
         Dim GroupByProduct As String = ""
 
         Dim objConfig As New BackOfficeClass.Configuration.CPreferences
@@ -83,18 +83,18 @@ Partial Public Class CostClass
 
             For i = 0 To dtProductGroup.Rows.Count - 1
 
-                CategoryString = CategoryString & "," & dtProductGroup.Rows(i)("ProductLevelID").ToString
+                ShopListCode = ShopListCode & "," & dtProductGroup.Rows(i)("ProductLevelID").ToString
 
             Next
 
 
-            If CategoryString <> "" Then
-                CategoryString = "0" & CategoryString
+            If ShopListCode <> "" Then
+                ShopListCode = "0" & ShopListCode
             End If
 
 
         Else
-            CategoryString = ShopID.ToString
+            ShopListCode = ShopID.ToString
         End If
 
         'Sale Transaction---------------------------------------------
@@ -104,13 +104,13 @@ Partial Public Class CostClass
         End If
 
         'Receive Payment Criteria
-        Dim CriteriaString1 As String = ""
-        Dim RwPayReceiveStartDateCriteria As String = ""
+        Dim WherePayDate As String = ""
+        Dim SaleDateQueryStr As String = ""
 
         If ShopID > 0 Then
-            BillSQL = BillSQL & " AND a.ShopID IN (" & CategoryString & ")"
-            CriteriaString1 = CriteriaString1 & " AND ShopID IN (" & CategoryString & ")"
-            RwPayReceiveStartDateCriteria = RwPayReceiveStartDateCriteria & " AND a.ShopID IN (" & CategoryString & ")"
+            BillSQL = BillSQL & " AND a.ShopID IN (" & ShopListCode & ")"
+            WherePayDate = WherePayDate & " AND ShopID IN (" & ShopListCode & ")"
+            SaleDateQueryStr = SaleDateQueryStr & " AND a.ShopID IN (" & ShopListCode & ")"
 
         End If
 
@@ -118,22 +118,22 @@ Partial Public Class CostClass
         If StartDate <> "" And EndDate <> "" Then
             BillSQL = BillSQL & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
 
-            CriteriaString1 = CriteriaString1 & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
+            WherePayDate = WherePayDate & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
 
-            RwPayReceiveStartDateCriteria = RwPayReceiveStartDateCriteria & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
+            SaleDateQueryStr = SaleDateQueryStr & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
 
         End If
 
-        If Trim(CriteriaString1) = "" Then
-            CriteriaString1 = " AND 0=1"
-            RwPayReceiveStartDateCriteria = " AND 0=1"
+        If Trim(WherePayDate) = "" Then
+            WherePayDate = " AND 0=1"
+            SaleDateQueryStr = " AND 0=1"
         End If
 
-        Dim tmpGroupString1, tmpGroupString2 As String
+        Dim GroupByField, ProductNameStr As String
         Dim UniqueID As String
 
-        tmpGroupString1 = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
-        tmpGroupString2 = "p." & ProductNameForReport(LangID, objCnn) & " As ProductName"
+        GroupByField = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
+        ProductNameStr = "p." & ProductNameForReport(LangID, objCnn) & " As ProductName"
 
         Dim CriteriaString As String = ""
         Dim RwPayReceiveEndDateCriteria As String = ""
@@ -180,7 +180,7 @@ Partial Public Class CostClass
         objDB.sqlExecute("insert into " & FlexibleSalePrice & " " & QueryString, objCnn)
 
 
-        QueryString = "SELECT OtherFoodName,ProductSetType,b.VATType, p.ProductID,p.ProductCode," & tmpGroupString2 & _
+        QueryString = "SELECT OtherFoodName,ProductSetType,b.VATType, p.ProductID,p.ProductCode," & ProductNameStr & _
             ", pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName,std.TotalProductCost As CostPerUnit," & _
             "SUM(Amount) AS Amount,SUM(TotalPrice) AS TotalPrice," & _
             "SUM(IF(ProductSetType>=0,IF(z.TotalLinkPrice is NULL,TotalRetailPrice,TotalRetailPrice+z.TotalLinkRetailPrice),IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice," & _
@@ -207,11 +207,11 @@ Partial Public Class CostClass
             " group by OtherFoodName,ProductSetType,b.VATType,p.ProductID, p.ProductCode,p.ProductName, pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName order by g1.GroupOrdering,d1.DeptOrdering,p.ProductName,std.TotalProductCost"
         dtView = objDB.List(QueryString, objCnn)
 
-        Dim sqlString, NextPage As String
+        Dim sqlString, strShowProceedDate As String
 
         sqlString = "Insert INTO ErrorLog(ErrorTime, ErrorMessage) VALUES({d '2016-01-06'}, '" & Replace(QueryString, "'", "''") & "')"
 
-        NextPage = "<br>" & DateTimeUtil.CurrentDateTime
+        strShowProceedDate = "<br>" & DateTimeUtil.CurrentDateTime
 
         outputString = ""
         grandTotal = 0.0

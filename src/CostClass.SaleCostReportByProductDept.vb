@@ -23,9 +23,9 @@ Partial Public Class CostClass
                                ) As String
 
         Dim strSQL As String = ""
-        Dim strSQL2 As String = ""
+        Dim WherePayDate As String = ""
 
-        Dim strSQL3 As String = ""
+        Dim SaleDateQueryStr As String = ""
 
         Dim LodedDataList As DataTable
 
@@ -33,13 +33,13 @@ Partial Public Class CostClass
 
         Dim objPref As New CPreferences
 
-        Dim ImportDataToCopyTable As DataTable
+        Dim dtPref As DataTable
         dbQueryString = ""
-        ImportDataToCopyTable = objPref.PropertyInfo(1, objCnn)
+        dtPref = objPref.PropertyInfo(1, objCnn)
         Dim ImportDataToCopyQuery As String
         Dim TempZeroString As String = ""
         Dim count As Integer
-        If ImportDataToCopyTable.Rows(0).Item("ImportDataToCopyTable") = 1 Then
+        If dtPref.Rows(0).Item("ImportDataToCopyTable") = 1 Then
             For count = 1 To 4 - (Len(ShopID.ToString))
                 TempZeroString = TempZeroString & "0"
             Next
@@ -48,47 +48,47 @@ Partial Public Class CostClass
             ImportDataToCopyQuery = ""
         End If
 
-        Dim CosType As Integer = ChkCostingType(objCnn)
+        Dim CostingType As Integer = ChkCostingType(objCnn)
         Dim EnableNotInRevenue As Boolean = False
 
         Try
-            EnableNotInRevenue = ImportDataToCopyTable.Rows(0).Item("EnableNotInRevenue")
+            EnableNotInRevenue = dtPref.Rows(0).Item("EnableNotInRevenue")
         Catch Ex As Exception
             EnableNotInRevenue = False
         End Try
 
-        Dim ProductLevelID As String = ""
+        Dim ShopListCode As String = ""
         If ShopID = 0 Then
             Dim objCat As New CCategory
             Dim levelData As DataTable = objCat.GetProductLevel(-999, objCnn)
             For i = 0 To levelData.Rows.Count - 1
-                ProductLevelID = ProductLevelID & "," & levelData.Rows(i)("ProductLevelID").ToString
+                ShopListCode = ShopListCode & "," & levelData.Rows(i)("ProductLevelID").ToString
             Next
-            If ProductLevelID <> "" Then
-                ProductLevelID = "0" & ProductLevelID
+            If ShopListCode <> "" Then
+                ShopListCode = "0" & ShopListCode
             End If
         Else
-            ProductLevelID = ShopID.ToString
+            ShopListCode = ShopID.ToString
         End If
 
         If TransactionID > 0 And ComputerID > 0 Then
             strSQL = strSQL & " AND ( a.TransactionID = " & TransactionID.ToString & " AND a.ComputerID = " & ComputerID.ToString & ")"
         End If
         If ShopID > 0 Then
-            strSQL = strSQL & " AND a.ShopID IN (" & ProductLevelID & ")"
-            strSQL2 = strSQL2 & " AND ShopID IN (" & ProductLevelID & ")"
-            strSQL3 = strSQL3 & " AND a.ShopID IN (" & ProductLevelID & ")"
+            strSQL = strSQL & " AND a.ShopID IN (" & ShopListCode & ")"
+            WherePayDate = WherePayDate & " AND ShopID IN (" & ShopListCode & ")"
+            SaleDateQueryStr = SaleDateQueryStr & " AND a.ShopID IN (" & ShopListCode & ")"
         End If
 
 
         If StartDate <> "" And EndDate <> "" Then
             strSQL = strSQL & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
-            strSQL2 = strSQL2 & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            strSQL3 = strSQL3 & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
+            WherePayDate = WherePayDate & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
+            SaleDateQueryStr = SaleDateQueryStr & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
-        If Trim(strSQL2) = "" Then
-            strSQL2 = " AND 0=1"
-            strSQL3 = " AND 0=1"
+        If Trim(WherePayDate) = "" Then
+            WherePayDate = " AND 0=1"
+            SaleDateQueryStr = " AND 0=1"
         End If
 
         Dim GroupBy As String
@@ -123,7 +123,7 @@ Partial Public Class CostClass
         sql = "select b.ProductID,SUM(b.Amount) from ordertransaction a, orderdetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND a.TransactionStatusID=2 AND ReceiptID > 0 AND b.ProductSetType IN (6,7) " & strSQL & " GROUP BY ProductID"
         objDB.sqlExecute("insert into " & TempLinkQueryTableQty & " " & sql, objCnn)
 
-        If CosType = -1 Then
+        If CostingType = -1 Then
             sql = "SELECT pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName,SUM(std.TotalProductCost*Amount) As TotalCost,SUM(Amount) AS Amount,SUM(TotalPrice) AS TotalPrice,SUM(IF(ProductSetType>=0,IF(z.TotalLinkPrice is NULL,TotalRetailPrice,TotalRetailPrice+z.TotalLinkRetailPrice),IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice,SUM(IF(z.TotalLinkPrice is NULL,SalePrice,SalePrice+z.TotalLinkPrice)) As SalePrice, SUM(MemberDiscount) AS MemberDiscount, SUM(StaffDiscount) AS StaffDiscount, SUM(CouponDiscount) AS CouponDiscount, SUM(VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(PricePromotionDiscount) AS PricePromotionDiscount FROM OrderTransaction a left outer join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID left outer join OrderDiscountDetail c ON b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID left outer join Products p ON b.ProductID=p.ProductID left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID  left outer join DummyGroupOrdering_" & TempPrimaryKeyForTable & " g1 on pg.ProductGroupCode=g1.ProductGroupCode left outer join DummyDeptOrdering_" & TempPrimaryKeyForTable & " d1 ON pd.ProductDeptCode=d1.ProductDeptCode left outer join " & TempCostTable & " std ON b.ProductID=std.ProductID left outer join OrderProductLinkDetail x ON b.OrderDetailID=x.OrderDetailID AND b.TransactionID=x.TransactionID AND b.ComputerID=x.ComputerID left outer join " & TempLinkQueryTable & " z ON b.OrderDetailID=z.OrderLinkID AND b.TransactionID=z.TransactionID AND b.ComputerID=z.ComputerID WHERE x.ProductID is NULL AND TransactionStatusID=2 AND ReceiptID > 0 AND ProductSetType >= 0 AND c.SalePrice is not NULL " & strSQL & " group by pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName order by g1.GroupOrdering,d1.DeptOrdering"
         Else
             sql = "SELECT pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName,SUM(IF(ProductSetType = 6 Or ProductSetType = 7,(b.amount * std.TotalProductCost)/y.TotalQty,std.TotalProductCost * Amount)) As TotalCost,SUM(Amount) AS Amount,SUM(TotalPrice) AS TotalPrice,SUM(IF(ProductSetType>=0,IF(z.TotalLinkRetailPrice is NULL,TotalRetailPrice,TotalRetailPrice+z.TotalLinkRetailPrice),IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice,SUM(IF(z.TotalLinkPrice is NULL,SalePrice,SalePrice+z.TotalLinkPrice)) As SalePrice, SUM(MemberDiscount) AS MemberDiscount, SUM(StaffDiscount) AS StaffDiscount, SUM(CouponDiscount) AS CouponDiscount, SUM(VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(PricePromotionDiscount) AS PricePromotionDiscount FROM OrderTransaction a left outer join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID left outer join OrderDiscountDetail c ON b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID left outer join Products p ON b.ProductID=p.ProductID left outer join ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID  left outer join DummyGroupOrdering_" & TempPrimaryKeyForTable & " g1 on pg.ProductGroupCode=g1.ProductGroupCode left outer join DummyDeptOrdering_" & TempPrimaryKeyForTable & " d1 ON pd.ProductDeptCode=d1.ProductDeptCode left outer join " & TempCostTable & " std ON b.ProductID=std.ProductID left outer join OrderProductLinkDetail x ON b.OrderDetailID=x.OrderDetailID AND b.TransactionID=x.TransactionID AND b.ComputerID=x.ComputerID left outer join " & TempLinkQueryTable & " z ON b.OrderDetailID=z.OrderLinkID AND b.TransactionID=z.TransactionID AND b.ComputerID=z.ComputerID left outer join " & TempLinkQueryTableQty & " y ON b.ProductID=y.ProductID WHERE x.ProductID is NULL AND TransactionStatusID=2 AND ReceiptID > 0 AND ProductSetType >= 0 AND c.SalePrice is not NULL " & strSQL & " group by pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName order by g1.GroupOrdering,d1.DeptOrdering"

@@ -119,8 +119,8 @@ Partial Public Class CostClass
         objDB.sqlExecute("DROP TABLE IF EXISTS " & tbNameSum, objCnn)
         objDB.sqlExecute("create table if not exists " & tbNameSum & " (TransactionID int, ComputerID int, OrderLinkID int, TotalLinkPrice decimal(18,4), KEY KEYIndex(TransactionID,ComputerID,OrderLinkID))", objCnn)
 
-        Dim SQLCommand6 As String
-        SQLCommand6 = "select a.TransactionID,a.ComputerID,x.OrderLinkID,SUM(b.SalePrice) from ordertransaction a, orderdiscountdetail b, " & _
+        Dim LinkPriceSQL As String
+        LinkPriceSQL = "select a.TransactionID,a.ComputerID,x.OrderLinkID,SUM(b.SalePrice) from ordertransaction a, orderdiscountdetail b, " & _
                              " orderproductlinkdetail x" & _
                              " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND" & _
                              " b.OrderDetailID=x.OrderDetailID AND" & _
@@ -128,7 +128,7 @@ Partial Public Class CostClass
                              " b.ComputerID=x.ComputerID " & WhereStatement.ToString & _
                              " GROUP BY a.TransactionID,a.ComputerID,x.OrderLinkID"
 
-        objDB.sqlExecute("insert into " & tbNameSum & " " & SQLCommand6, objCnn)
+        objDB.sqlExecute("insert into " & tbNameSum & " " & LinkPriceSQL, objCnn)
 
         Dim SQLCommand As String
         SQLCommand = "SELECT OtherFoodName,ProductSetType,b.VATType, p.ProductID,p.ProductCode," & ProductNameStr & _
