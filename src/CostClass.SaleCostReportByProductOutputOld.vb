@@ -18,18 +18,18 @@ Namespace Global.CostingClass
                 outputString = ""
                 Dim i As Integer
                 Dim currentColumn As Integer
-                Dim LastProductTypeCode As String
-                Dim LastProductSubTypeCode As String
+                Dim LastProductGroupCode As String
+                Dim LastProductDeptCode As String
                 Dim context As String, strAsterisk As String = ""
                 Dim BGColor As String = "white"
                 Dim SalesPriceTotal As Double = 0
                 Dim LastSalesCostDeptTotal As Double = 0
-                Dim SalesCostGroupTotal As Double = 0
+                Dim GroupSoldAmount As Double = 0
                 Dim LastSalesCostTypeTotal As Double = 0
                 Dim CostPerUnitTotal As Double = 0
                 Dim TotalRelaPriceTotal As Double = 0
                 Dim grandSaleTotal As Double = 0
-                Dim grandTotalCost As Double = 0
+                Dim GrandTotalRetail As Double = 0
                 Dim grandCost As Double = 0
                 Dim grandSaleQty As Double = 0
                 Dim SalesPriceDeptTotal As Double = 0
@@ -42,8 +42,8 @@ Namespace Global.CostingClass
                 Dim TotalRelaPriceGroupTotal As Double = 0
                 Dim TotalRelaPriceTypeTotal As Double = 0
                 Dim SalesCostTypeTotal As Double = 0
-                Dim SalesCostGroupDeptTotal As Double = 0
-                Dim SalesCostGrandTotal As Double = 0
+                Dim GroupTotalDiscount As Double = 0
+                Dim GrandTotalDiscount As Double = 0
                 Dim LastSellingPrice_dec As Double = 0
                 Dim VoucherDiscount_dec As Double = 0
                 Dim ETCDiscount_dec As Double = 0
@@ -51,7 +51,7 @@ Namespace Global.CostingClass
                 Dim MemberDiscount_dec As Double = 0
                 Dim CouponDiscount_dec As Double = 0
                 Dim LastTotalSaleQty_dec As Double = 0
-                Dim LastPricePromotionDiscount_dec As Double = 0
+                Dim DeptTotalRetail As Double = 0
                 Dim detailDt As DataTable
                 Dim LastSellingPrice_bef As Double = 0
                 Dim ProductDiscountArray_dec(7) As Double
@@ -60,16 +60,16 @@ Namespace Global.CostingClass
                 Dim LastActualUnitCost_dec As Double = 0
                 Dim CurrentSellingPrice_dec As Double = 0
                 Dim LastActualUnitCost_bef As Double = 0
-                Dim LastMarginValue_dec As Double = 0
+                Dim DeptTotalDiscount As Double = 0
                 Dim SalesCostTypeDeptTotal As Double = 0
                 Dim CostCalculationPrintType_dec As Integer
-                Dim ProductSubDeptCode As String
                 Dim ProductDeptCode As String
+                Dim ProductGroupCode As String
                 Dim DiffSum As Double = 0
                 Dim PReturn As String
                 Dim DiscountValue As Double
-                Dim TotalSale As Double
-                Dim TotalQty As Double = 0
+                Dim AmountSum As Double
+                Dim TotalSalesValue As Double = 0
 
                 detailDt = LPropertyInfo.PropertyInfo(1, objCnn)
                 ' The costing mode is read once per report. The value -1 selects unit-cost
@@ -77,22 +77,22 @@ Namespace Global.CostingClass
                 CostCalculationPrintType_dec = ChkCostingType(objCnn)
                 Dim txtClass As String = "smallText"
                 currentColumn = 1
-                TotalSale = 0
+                AmountSum = 0
 
                 ' This first pass builds the report-wide denominators before any row is written,
-                ' since every percentage column divides by them. TotalSale sums Amount, TotalQty
-                ' sums SalePrice and TotalRelaPriceTypeTotal sums TotalRetailPrice.
+                ' since every percentage column divides by them. AmountSum sums Amount,
+                ' TotalSalesValue sums SalePrice and TotalRelaPriceTypeTotal sums TotalRetailPrice.
                 For i = 0 To dtTable.Rows.Count - 1
-                    If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then TotalSale += dtTable.Rows(i).Item("Amount")
-                    If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then TotalQty += dtTable.Rows(i).Item("SalePrice")
+                    If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then AmountSum += dtTable.Rows(i).Item("Amount")
+                    If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then TotalSalesValue += dtTable.Rows(i).Item("SalePrice")
                     If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then TotalRelaPriceTypeTotal += dtTable.Rows(i).Item("TotalRetailPrice")
                     If Not IsDBNull(dtTable.Rows(i).Item("CostPerUnit")) Then
                         ' With batch costing (any value other than -1), CostPerUnit on
                         ' ProductSetType 6 or 7 already holds the whole line cost, so it is added
                         ' as is. Other rows add CostPerUnit × Amount. For example, 2.50 × 4 gives
                         ' 10.00, while a type 6 row holding 10.00 adds 10.00. This must match the
-                        ' test at 319 so the grand cost agrees with the department and group
-                        ' costs.
+                        ' same test in the row pass, so the grand cost agrees with the department
+                        ' and group costs.
                         If (dtTable.Rows(i).Item("ProductSetType") = 6 Or dtTable.Rows(i).Item("ProductSetType") = 7) And CostCalculationPrintType_dec <> -1 Then
                             CostPerUnitTotal += dtTable.Rows(i).Item("CostPerUnit")
                         Else
@@ -105,19 +105,20 @@ Namespace Global.CostingClass
                     ' ProductGroupCode drives the group break and ProductDeptCode the department
                     ' break. A null code becomes "" so it can be compared.
                     If Not IsDBNull(dtTable.Rows(i).Item("ProductGroupCode")) Then
-                        ProductDeptCode = dtTable.Rows(i).Item("ProductGroupCode")
+                        ProductGroupCode = dtTable.Rows(i).Item("ProductGroupCode")
+                    Else
+                        ProductGroupCode = ""
+                    End If
+                    If Not IsDBNull(dtTable.Rows(i).Item("ProductDeptCode")) Then
+                        ProductDeptCode = dtTable.Rows(i).Item("ProductDeptCode")
                     Else
                         ProductDeptCode = ""
                     End If
-                    If Not IsDBNull(dtTable.Rows(i).Item("ProductDeptCode")) Then
-                        ProductSubDeptCode = dtTable.Rows(i).Item("ProductDeptCode")
-                    Else
-                        ProductSubDeptCode = ""
-                    End If
                     ' A new header is written for the first row, and when the group code or the
                     ' department code differs from the previous row. A change of department inside
-                    ' the same group closes only the department; 129 handles the group.
-                    If Not (LastProductTypeCode = ProductDeptCode And LastProductSubTypeCode = ProductSubDeptCode) Or i = 0 Then
+                    ' the same group closes only the department; the group check below handles the
+                    ' group.
+                    If Not (LastProductGroupCode = ProductGroupCode And LastProductDeptCode = ProductDeptCode) Or i = 0 Then
                         ' The first row has no previous department to close.
                         If i <> 0 Then
 
@@ -129,14 +130,13 @@ Namespace Global.CostingClass
                             outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastTotalSaleQty_dec), "##,##0.0") & "</td>"
                             ' This is the department's share of all quantity. For example, 12
                             ' units out of 48 gives 25.00%.
-                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((LastTotalSaleQty_dec) / TotalSale * 100), "##,##0.00") & "%</td>"
-                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastPricePromotionDiscount_dec), "##,##0.00") & "</td>"
-                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastPricePromotionDiscount_dec / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
-                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastMarginValue_dec), "##,##0.00") & "</td>"
+                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((LastTotalSaleQty_dec) / AmountSum * 100), "##,##0.00") & "%</td>"
+                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DeptTotalRetail), "##,##0.00") & "</td>"
+                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DeptTotalRetail / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
+                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DeptTotalDiscount), "##,##0.00") & "</td>"
                             outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastSellingPrice_dec), "##,##0.00") & "</td>"
-                            ' TotalQty holds the sum of SalePrice, so this is the department's
-                            ' share of all sales.
-                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastSellingPrice_dec / TotalQty * 100), "##,##0.00") & "%</td>"
+                            ' This is the department's share of all sales.
+                            outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastSellingPrice_dec / TotalSalesValue * 100), "##,##0.00") & "%</td>"
 
                             outputString &= "<td></td>"
                             outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastActualUnitCost_dec), "##,##0.00") & "</td>"
@@ -149,29 +149,29 @@ Namespace Global.CostingClass
                             outputString &= "</tr>"
 
                             ' Department totals are rolled into the group accumulators here,
-                            ' before 164-168 clear them for the next department.
-                            SalesCostGroupDeptTotal += LastMarginValue_dec
-                            SalesCostGroupTotal += LastTotalSaleQty_dec
+                            ' before they are cleared below for the next department.
+                            GroupTotalDiscount += DeptTotalDiscount
+                            GroupSoldAmount += LastTotalSaleQty_dec
                             SalesCostTypeTotal += LastSellingPrice_dec
-                            TotalRelaPriceGroupTotal += LastPricePromotionDiscount_dec
+                            TotalRelaPriceGroupTotal += DeptTotalRetail
 
                         End If
                         ' The group summary and the reset of the group accumulators happen only
                         ' when the group code changes. That lets those accumulators span every
                         ' department in the group.
-                        If Not (LastProductTypeCode = ProductDeptCode) Then
+                        If Not (LastProductGroupCode = ProductGroupCode) Then
                             If i <> 0 Then
 
                                 'Sum Sub Dept
                                 outputString &= "<tr bgColor=""" & GrayBGColor & """>"
                                 outputString += "<td colspan=""4"" align=""right"" class=""" + txtClass + """>Summary for " + HttpUtility.HtmlEncode(dtTable.Rows(i - 1).Item("ProductGroupName")) + " group</td>"
-                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostGroupTotal), "##,##0.0") & "</td>"
-                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostGroupTotal / TotalSale * 100), "##,##0.00") & "%</td>"
+                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GroupSoldAmount), "##,##0.0") & "</td>"
+                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GroupSoldAmount / AmountSum * 100), "##,##0.00") & "%</td>"
                                 outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((TotalRelaPriceGroupTotal), "##,##0.00") & "</td>"
                                 outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((TotalRelaPriceGroupTotal / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
-                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostGroupDeptTotal), "##,##0.00") & "</td>"
+                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GroupTotalDiscount), "##,##0.00") & "</td>"
                                 outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostTypeTotal), "##,##0.00") & "</td>"
-                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostTypeTotal / TotalQty * 100), "##,##0.00") & "%</td>"
+                                outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostTypeTotal / TotalSalesValue * 100), "##,##0.00") & "%</td>"
 
                                 outputString &= "<td></td>"
                                 ' SalesCostTypeDeptTotal gains each row's cost directly, not via
@@ -186,8 +186,8 @@ Namespace Global.CostingClass
 
                             ' These are reset even on the first row, where nothing has been
                             ' written yet, so every group starts from zero.
-                            SalesCostGroupDeptTotal = 0
-                            SalesCostGroupTotal = 0
+                            GroupTotalDiscount = 0
+                            GroupSoldAmount = 0
                             SalesCostTypeTotal = 0
                             TotalRelaPriceGroupTotal = 0
                             SalesCostTypeDeptTotal = 0
@@ -200,9 +200,9 @@ Namespace Global.CostingClass
                         currentColumn = 1
 
                         LastTotalSaleQty_dec = 0
-                        LastMarginValue_dec = 0
+                        DeptTotalDiscount = 0
                         LastSellingPrice_dec = 0
-                        LastPricePromotionDiscount_dec = 0
+                        DeptTotalRetail = 0
                         LastActualUnitCost_dec = 0
 
                     End If
@@ -250,7 +250,7 @@ Namespace Global.CostingClass
 
                     If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then
                         outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(dtTable.Rows(i).Item("Amount"), "##,##0.0") & "</td>"
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("Amount") / TotalSale * 100), "##,##0.00") & "%</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("Amount") / AmountSum * 100), "##,##0.00") & "%</td>"
                         LastTotalSaleQty_dec += dtTable.Rows(i).Item("Amount")
                         grandSaleQty += dtTable.Rows(i).Item("Amount")
                     Else
@@ -259,8 +259,8 @@ Namespace Global.CostingClass
                     End If
 
                     If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then
-                        LastPricePromotionDiscount_dec += dtTable.Rows(i).Item("TotalRetailPrice")
-                        grandTotalCost += dtTable.Rows(i).Item("TotalRetailPrice")
+                        DeptTotalRetail += dtTable.Rows(i).Item("TotalRetailPrice")
+                        GrandTotalRetail += dtTable.Rows(i).Item("TotalRetailPrice")
                         outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(dtTable.Rows(i).Item("TotalRetailPrice"), "##,##0.00") & "</td>"
                         ' This is the row's share of total retail value from the first pass.
                         outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("TotalRetailPrice") / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
@@ -305,14 +305,14 @@ Namespace Global.CostingClass
                     ' sold for 100.00 shows 20.00. A missing price counts as 0, as its cell shows.
                     If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then DiscountValue = dtTable.Rows(i).Item("TotalRetailPrice") Else DiscountValue = 0
                     If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then DiscountValue -= dtTable.Rows(i).Item("SalePrice")
-                    LastMarginValue_dec += DiscountValue
-                    SalesCostGrandTotal += DiscountValue
+                    DeptTotalDiscount += DiscountValue
+                    GrandTotalDiscount += DiscountValue
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DiscountValue), "##,##0.00") & "</td>"
 
                     If Not IsDBNull(dtTable.Rows(i).Item("SalePrice")) Then
 
                         outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("SalePrice")), "##,##0.00") & "</td>"
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("SalePrice") * 100 / TotalQty), "##,##0.00") & "%</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((dtTable.Rows(i).Item("SalePrice") * 100 / TotalSalesValue), "##,##0.00") & "%</td>"
 
                         LastSellingPrice_dec += dtTable.Rows(i).Item("SalePrice")
                         grandSaleTotal += dtTable.Rows(i).Item("SalePrice")
@@ -420,17 +420,17 @@ Namespace Global.CostingClass
 
                     currentColumn += 1
                     ' The codes are stored after the row is written, so the next row compares
-                    ' against this one. Null becomes "" here as at 91-99, so two rows with missing
-                    ' codes count as the same department.
+                    ' against this one. Null becomes "" here as at the top of the loop, so two rows
+                    ' with missing codes count as the same department.
                     If Not IsDBNull(dtTable.Rows(i).Item("ProductGroupCode")) Then
-                        LastProductTypeCode = dtTable.Rows(i).Item("ProductGroupCode")
+                        LastProductGroupCode = dtTable.Rows(i).Item("ProductGroupCode")
                     Else
-                        LastProductTypeCode = ""
+                        LastProductGroupCode = ""
                     End If
                     If Not IsDBNull(dtTable.Rows(i).Item("ProductDeptCode")) Then
-                        LastProductSubTypeCode = dtTable.Rows(i).Item("ProductDeptCode")
+                        LastProductDeptCode = dtTable.Rows(i).Item("ProductDeptCode")
                     Else
-                        LastProductSubTypeCode = ""
+                        LastProductDeptCode = ""
                     End If
                 Next
 
@@ -442,12 +442,12 @@ Namespace Global.CostingClass
                     outputString &= "<tr bgColor=""" & BGColor & """>"
                     outputString += "<td colspan=""4"" align=""right"" class=""" + txtClass + """>Summary for " + HttpUtility.HtmlEncode(dtTable.Rows(i - 1).Item("ProductDeptName")) + "</td>"
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastTotalSaleQty_dec), "##,##0.0") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((LastTotalSaleQty_dec) / TotalSale * 100), "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastPricePromotionDiscount_dec), "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastPricePromotionDiscount_dec / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastMarginValue_dec), "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((LastTotalSaleQty_dec) / AmountSum * 100), "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DeptTotalRetail), "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DeptTotalRetail / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((DeptTotalDiscount), "##,##0.00") & "</td>"
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastSellingPrice_dec), "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastSellingPrice_dec / TotalQty * 100), "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastSellingPrice_dec / TotalSalesValue * 100), "##,##0.00") & "%</td>"
 
                     outputString &= "<td></td>"
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((LastActualUnitCost_dec), "##,##0.00") & "</td>"
@@ -462,18 +462,19 @@ Namespace Global.CostingClass
 
                         outputString &= "<tr bgColor=""" & GrayBGColor & """>"
                         outputString += "<td colspan=""4"" align=""right"" class=""" + txtClass + """>Summary for " + HttpUtility.HtmlEncode(dtTable.Rows(i - 1).Item("ProductGroupName")) + " group</td>"
-                        ' The final group totals add the open department's Last* values, because
-                        ' those are rolled into the group accumulators only at 123-126, which
-                        ' never runs for the last department. SalesCostTypeDeptTotal is not added
-                        ' to, since it gains each row's cost at 322/327 directly.
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostGroupTotal + LastTotalSaleQty_dec), "##,##0.0") & "</td>"
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((SalesCostGroupTotal + LastTotalSaleQty_dec) / TotalSale * 100), "##,##0.00") & "%</td>"
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((TotalRelaPriceGroupTotal + LastPricePromotionDiscount_dec), "##,##0.00") & "</td>"
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((TotalRelaPriceGroupTotal + LastPricePromotionDiscount_dec) / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
+                        ' The final group totals add the open department's totals, because those
+                        ' are rolled into the group accumulators only when a department closes
+                        ' inside the loop, which never happens for the last department.
+                        ' SalesCostTypeDeptTotal is not added to, since it gains each row's cost
+                        ' directly.
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GroupSoldAmount + LastTotalSaleQty_dec), "##,##0.0") & "</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((GroupSoldAmount + LastTotalSaleQty_dec) / AmountSum * 100), "##,##0.00") & "%</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((TotalRelaPriceGroupTotal + DeptTotalRetail), "##,##0.00") & "</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((TotalRelaPriceGroupTotal + DeptTotalRetail) / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
 
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostGroupDeptTotal + LastMarginValue_dec), "##,##0.00") & "</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GroupTotalDiscount + DeptTotalDiscount), "##,##0.00") & "</td>"
                         outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostTypeTotal + LastSellingPrice_dec), "##,##0.00") & "</td>"
-                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((SalesCostTypeTotal + LastSellingPrice_dec) / TotalQty * 100), "##,##0.00") & "%</td>"
+                        outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((SalesCostTypeTotal + LastSellingPrice_dec) / TotalSalesValue * 100), "##,##0.00") & "%</td>"
 
                         outputString &= "<td></td>"
                         outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostTypeDeptTotal), "##,##0.00") & "</td>"
@@ -488,15 +489,15 @@ Namespace Global.CostingClass
                     'Grand Total
                     outputString &= "<tr bgColor=""" & BGColor & """>"
                     ' The grand total row uses the running sums from the second pass for quantity,
-                    ' retail, discount and sales. grandTotalCost sums TotalRetailPrice.
+                    ' retail, discount and sales.
                     outputString &= "<td colspan=""4"" align=""right"" class=""" & txtClass & """>Grand Total</td>"
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((grandSaleQty), "##,##0.0") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((grandSaleQty / TotalSale * 100), "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((grandTotalCost), "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((grandTotalCost / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((SalesCostGrandTotal), "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((grandSaleQty / AmountSum * 100), "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GrandTotalRetail), "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GrandTotalRetail / TotalRelaPriceTypeTotal * 100), "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((GrandTotalDiscount), "##,##0.00") & "</td>"
                     outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format((grandSaleTotal), "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((grandSaleTotal) / TotalQty * 100), "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & txtClass & """>" & Format(((grandSaleTotal) / TotalSalesValue * 100), "##,##0.00") & "%</td>"
 
                     outputString &= "<td></td>"
                     ' Grand cost comes from the first-pass CostPerUnitTotal, not from the
