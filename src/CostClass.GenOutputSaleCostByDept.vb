@@ -33,10 +33,10 @@ Partial Public Class CostClass
         Dim ProductGroupName As String = ""
         Dim ProductDeptName As String
 
-        Dim CostProduct As Double
+        Dim SoldAmount As Double
 
         Dim RowColor, TDClass As String
-        Dim I, CntProduct, DeptID As Integer
+        Dim I, CntProduct, LastProductGroup As Integer
         Dim cPref As BackOfficeClass.Configuration.CPreferences
         Dim PropertyInfo As DataTable
 
@@ -110,7 +110,7 @@ Partial Public Class CostClass
             Else
                 ProductGroup = 0
             End If
-            If DeptID <> ProductGroup Or I = 0 Then
+            If LastProductGroup <> ProductGroup Or I = 0 Then
                 If I <> 0 Then
                     outputString &= "<tr bgColor=""" & RowColor & """>"
                     outputString += "<td colspan=""2"" align=""right"" class=""" + TDClass + """>" + "Total for " + dtTable.Rows(I - 1)("ProductGroupName") + "</td>"
@@ -154,16 +154,15 @@ Partial Public Class CostClass
             End If
             If Not IsDBNull(dtTable.Rows(I)("Amount")) Then
                 outputString &= "<td align=""right"" class=""" & TDClass & """>" & Format(dtTable.Rows(I)("Amount"), "##,##0.0") & "</td>"
-                ' CostProduct holds the quantity sold, not a cost. It feeds both the group and
-                ' grand quantity totals.
-                CostProduct = dtTable.Rows(I)("Amount")
-                SubAmount += CostProduct
-                TotalAmount += CostProduct
-                outputString &= "<td align=""right"" class=""" & TDClass & """>" & Format(CostProduct / UnitsProduct * 100, "##,##0.00") & "%</td>"
+                ' The quantity sold feeds both the group and grand quantity totals.
+                SoldAmount = dtTable.Rows(I)("Amount")
+                SubAmount += SoldAmount
+                TotalAmount += SoldAmount
+                outputString &= "<td align=""right"" class=""" & TDClass & """>" & Format(SoldAmount / UnitsProduct * 100, "##,##0.00") & "%</td>"
             Else
                 outputString &= "<td align=""right"" class=""" & TDClass & """>" & "-" & "</td>"
                 outputString &= "<td align=""right"" class=""" & TDClass & """>" & "-" & "</td>"
-                CostProduct = 0
+                SoldAmount = 0
             End If
             ' The gross value is TotalRetailPrice plus ProductExcludeVAT. TotalAmountAll was
             ' summed under the same null check, so these shares are taken from matching
@@ -280,9 +279,9 @@ Partial Public Class CostClass
             ' Recorded after the row is written, so the next row compares its group against
             ' this one.
             If Not IsDBNull(dtTable.Rows(I)("ProductGroupID")) Then
-                DeptID = dtTable.Rows(I)("ProductGroupID")
+                LastProductGroup = dtTable.Rows(I)("ProductGroupID")
             Else
-                DeptID = 0
+                LastProductGroup = 0
             End If
         Next
         ' CntProduct starts at 1 and only increases, so the last group's subtotal row is

@@ -37,11 +37,11 @@ Partial Public Class CostClass
         Dim tempGrayBGColor As String
         Dim curPGD_PriceShopWithVAT As Double
 
-        Dim iTotalAmount As Double
+        Dim GroupTotalRetail As Double
         Dim iRunningNum As Integer
         Dim subTotalPriceShopWithVAT As Double
         Dim totalCostPrice As Double
-        Dim subTotalNumCostPrice As Double
+        Dim GroupSoldAmount As Double
         Dim subTotalAmount As Double
         Dim subTotalDiscountAmount As Double
         Dim subTotalTotalPriceWithVAT As Double
@@ -63,21 +63,21 @@ Partial Public Class CostClass
         Dim SubtotalEachProductOtherDiscount As Double
         Dim SubtotalSalePriceWithoutVAT As Double
         Dim SubtotalTotalCostWithVAT As Double
-        Dim subTotalProdProfit As Double
+        Dim subTotalProdCost As Double
         Dim ProfitMarginImpact As Double
         Dim revenueMarginImpact As Double
         Dim subTotalProfitMarginCalculated As Double
-        Dim subTotalProfitMargin As Double
+        Dim GroupTotalCost As Double
         Dim dProdCost As Double
 
-        iTotalAmount = 0
+        GroupTotalRetail = 0
         curPGD_PriceShopWithVAT = 0
         SubtotalEachProductOtherDiscount = 0
         revenueMarginImpact = 0
         subTotalProfitMarginCalculated = 0
         subTotalPriceShopWithVAT = 0
         ProfitMarginImpact = 0
-        subTotalNumCostPrice = 0
+        GroupSoldAmount = 0
         totalRetailAmount = 0
         DiscountedPrice = 0
         totalDiscountAmount = 0
@@ -109,9 +109,9 @@ Partial Public Class CostClass
         curPGD_TotalCostWithVAT = 0
         strBG = "white"
         objUserCls = New BackOfficeClass.Configuration.CPreferences
-        subTotalProfitMargin = 0
+        GroupTotalCost = 0
         totalCostPrice = 0
-        subTotalProdProfit = 0
+        subTotalProdCost = 0
 
         dtPropertyTable = objUserCls.PropertyInfo(1, objCnn)
         tempGrayBGColor = "smallText"
@@ -157,26 +157,26 @@ Partial Public Class CostClass
                     ' The subtotal belongs to the group that just ended, so its name comes
                     ' from row i - 1, not from the row that started the new group.
                     outputString += "<td colspan=""4"" align=""right"" class=""" + tempGrayBGColor + """>Summary for " + dtTable.Rows(i - 1).Item("ProductGroupName") + "</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalNumCostPrice, "##,##0.0") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalNumCostPrice / summaryCount * 100, "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(iTotalAmount, "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(iTotalAmount / summaryRetailPrice * 100, "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupSoldAmount, "##,##0.0") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupSoldAmount / summaryCount * 100, "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalRetail, "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalRetail / summaryRetailPrice * 100, "##,##0.00") & "%</td>"
                     outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(SubtotalEachProductOtherDiscount, "##,##0.00") & "</td>"
                     outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT, "##,##0.00") & "</td>"
                     outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT / summaryAmount * 100, "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalProfitMargin, "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalProfitMargin * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT - subTotalProfitMargin, "##,##0.00") & "</td>"
-                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format((subTotalPriceShopWithVAT - subTotalProfitMargin) * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalCost, "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalCost * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT - GroupTotalCost, "##,##0.00") & "</td>"
+                    outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format((subTotalPriceShopWithVAT - GroupTotalCost) * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
                     outputString &= "<td></td></tr>"
 
                     ' These running totals change only when a group closes, after its subtotal
                     ' row has been written.
                     totalDiscountAmount += SubtotalEachProductOtherDiscount
-                    totalNumAmount += subTotalNumCostPrice
+                    totalNumAmount += GroupSoldAmount
 
                     totalPriceShopWithVAT += subTotalPriceShopWithVAT
-                    totalRetailAmount += iTotalAmount
+                    totalRetailAmount += GroupTotalRetail
                 End If
 
                 ' The header spans 16 columns. Each detail row has 16 cells, and each summary
@@ -184,11 +184,11 @@ Partial Public Class CostClass
                 outputString += "<tr><td colspan=""16"" class=""tdHeader"" bgColor=""" + AdminBGColor + """>" + dtTable.Rows(i).Item("ProductGroupName") + "</td></tr>"
                 ' Row numbering and all group subtotals restart at each new group.
                 iRunningNum = 1
-                subTotalNumCostPrice = 0
+                GroupSoldAmount = 0
                 SubtotalEachProductOtherDiscount = 0
                 subTotalPriceShopWithVAT = 0
-                iTotalAmount = 0
-                subTotalProfitMargin = 0
+                GroupTotalRetail = 0
+                GroupTotalCost = 0
             End If
 
             ' These are reset for every row. A row with a null SalePrice or TotalCost then
@@ -226,7 +226,7 @@ Partial Public Class CostClass
                 ' This row's share of all units in the report. For example, 5 of 40 units
                 ' gives 12.50%.
                 outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format((dtTable.Rows(i).Item("Amount") / summaryCount) * 100, "##,##0.00") & "%</td>"
-                subTotalNumCostPrice += dtTable.Rows(i).Item("Amount")
+                GroupSoldAmount += dtTable.Rows(i).Item("Amount")
                 totalAmount += dtTable.Rows(i).Item("Amount")
             Else
                 outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>-</td>"
@@ -235,9 +235,9 @@ Partial Public Class CostClass
 
             'per item total sale price before discount
             If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) Then
-                ' iTotalAmount is the group's retail subtotal. subTotalAmount keeps running
+                ' GroupTotalRetail is the group's retail subtotal. subTotalAmount keeps running
                 ' across groups for the grand total.
-                iTotalAmount += dtTable.Rows(i).Item("TotalRetailPrice")
+                GroupTotalRetail += dtTable.Rows(i).Item("TotalRetailPrice")
                 subTotalAmount += dtTable.Rows(i).Item("TotalRetailPrice")
                 outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(dtTable.Rows(i).Item("TotalRetailPrice"), "##,##0.00") & "</td>"
                 outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format((dtTable.Rows(i).Item("TotalRetailPrice") / summaryRetailPrice) * 100, "##,##0.00") & "%</td>"
@@ -328,12 +328,11 @@ Partial Public Class CostClass
                     outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>-</td>"
                 End If
 
-                ' subTotalProfitMargin accumulates cost, not profit. The subtotal row shows it
-                ' as cost, then cost as a share of net sales, then net sales minus it as
-                ' profit, then profit as a share of net sales. For example, sales 100 and cost
-                ' 60 give 60.00%, 40.00 and 40.00%.
-                subTotalProfitMargin += dtTable.Rows(i).Item("TotalCost")
-                subTotalProdProfit += dtTable.Rows(i).Item("TotalCost")
+                ' The subtotal row shows GroupTotalCost as cost, then cost as a share of net
+                ' sales, then net sales minus it as profit, then profit as a share of net
+                ' sales. For example, sales 100 and cost 60 give 60.00%, 40.00 and 40.00%.
+                GroupTotalCost += dtTable.Rows(i).Item("TotalCost")
+                subTotalProdCost += dtTable.Rows(i).Item("TotalCost")
                 dProdCost = dtTable.Rows(i).Item("TotalCost")
             Else
                 outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>0.00</td>"
@@ -369,17 +368,17 @@ Partial Public Class CostClass
             ' After the For loop ends, i is one past the last index, so i - 1 is the last row.
             ' This names the final group, whose subtotal is never written inside the loop.
             outputString += "<td colspan=""4"" align=""right"" class=""" + tempGrayBGColor + """>Summary for " + dtTable.Rows(i - 1).Item("ProductGroupName") + "</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalNumCostPrice, "##,##0.0") & "</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalNumCostPrice / summaryCount * 100, "##,##0.00") & "%</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(iTotalAmount, "##,##0.00") & "</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(iTotalAmount / summaryRetailPrice * 100, "##,##0.00") & "%</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupSoldAmount, "##,##0.0") & "</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupSoldAmount / summaryCount * 100, "##,##0.00") & "%</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalRetail, "##,##0.00") & "</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalRetail / summaryRetailPrice * 100, "##,##0.00") & "%</td>"
             outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(SubtotalEachProductOtherDiscount, "##,##0.00") & "</td>"
             outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT, "##,##0.00") & "</td>"
             outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT / summaryAmount * 100, "##,##0.00") & "%</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalProfitMargin, "##,##0.00") & "</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalProfitMargin * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT - subTotalProfitMargin, "##,##0.00") & "</td>"
-            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format((subTotalPriceShopWithVAT - subTotalProfitMargin) * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalCost, "##,##0.00") & "</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(GroupTotalCost * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format(subTotalPriceShopWithVAT - GroupTotalCost, "##,##0.00") & "</td>"
+            outputString &= "<td align=""right"" class=""" & tempGrayBGColor & """>" & Format((subTotalPriceShopWithVAT - GroupTotalCost) * 100 / subTotalPriceShopWithVAT, "##,##0.00") & "%</td>"
             outputString &= "<td></td></tr>"
 
             ' The grand total uses the per-row running sums (totalAmount, subTotalAmount,
