@@ -69,7 +69,7 @@ Partial Public Class CostClass
         EnableNotInRevenue = False
 
         Try
-            EnableNotInRevenue = CType(dtReportObj.Rows(0)("EnableNotInRevenue"), Boolean)
+            EnableNotInRevenue = dtReportObj.Rows(0)("EnableNotInRevenue")
         Catch ex As Exception
             EnableNotInRevenue = False
         End Try

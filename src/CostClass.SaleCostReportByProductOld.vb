@@ -125,7 +125,7 @@ Partial Public Class CostClass
                              " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND" & _
                              " b.OrderDetailID=x.OrderDetailID AND" & _
                              " b.TransactionID=x.TransactionID AND" & _
-                             " b.ComputerID=x.ComputerID " & WhereStatement.ToString & _
+                             " b.ComputerID=x.ComputerID " & WhereStatement & _
                              " GROUP BY a.TransactionID,a.ComputerID,x.OrderLinkID"
 
         objDB.sqlExecute("insert into " & tbNameSum & " " & LinkPriceSQL, objCnn)
@@ -162,7 +162,7 @@ Partial Public Class CostClass
         "left outer join " & tbNameSum & " z ON b.OrderDetailID=z.OrderLinkID " & _
         "AND b.TransactionID=z.TransactionID " & _
         "AND b.ComputerID=z.ComputerID " & _
-        "WHERE x.ProductID is NULL AND TransactionStatusID=2 AND ReceiptID > 0 AND ProductSetType >= 0 AND c.SalePrice is not NULL " & WhereStatement.ToString & _
+        "WHERE x.ProductID is NULL AND TransactionStatusID=2 AND ReceiptID > 0 AND ProductSetType >= 0 AND c.SalePrice is not NULL " & WhereStatement & _
         " group by OtherFoodName,ProductSetType,b.VATType,p.ProductID, p.ProductCode,p.ProductName, pd.ProductDeptCode,pg.ProductGroupCode, pd.ProductDeptName,pg.ProductGroupName" & _
         " order by g1.GroupOrdering,d1.DeptOrdering,p.ProductName,std.TotalProductCost"
 

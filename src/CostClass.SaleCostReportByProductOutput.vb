@@ -1,5 +1,5 @@
 Imports System.Math
-Imports PoSMySQL.MySQLDB
+Imports POSMySQL.MySQLDB
 Imports MySql.Data.MySqlClient
 Imports POSDBSQLFront.DBFront
 Imports BackOfficeClass.Configuration
